@@ -543,7 +543,8 @@ Partial Public Class SocketServer : Inherits UserControl
                     Return 0
                 Catch ex As Exception
                 Finally
-                    .s.Close()
+                    ' A slot claimed by an accept whose EndAccept then failed holds no socket.
+                    If .s IsNot Nothing Then .s.Close()
                     .s = Nothing
                 End Try
             End If
