@@ -3,7 +3,7 @@
 # project inside stubs/netns.sh (loopback only) under a virtual display.
 set -euo pipefail
 cd "$(dirname "$0")"
-packages="mono-devel libmono-system-windows-forms4.0-cil xvfb xauth iproute2"
+packages="mono-devel libmono-system-windows-forms4.0-cil xvfb xauth iproute2 socat gcc libc6-dev"
 missing=""
 for p in $packages; do dpkg -s "$p" >/dev/null 2>&1 || missing="$missing $p"; done
 if [ -n "$missing" ]; then
@@ -11,6 +11,9 @@ if [ -n "$missing" ]; then
   DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $missing >/dev/null
 fi
 export DOTNET_CLI_TELEMETRY_OPTOUT=1 DOTNET_NOLOGO=1 MONO_IOMAP=all
+mkdir -p stubs/ptyioctl/bin
+gcc -shared -fPIC -o stubs/ptyioctl/bin/libptyioctl.so stubs/ptyioctl/ptyioctl.c -ldl
+export LD_PRELOAD="$PWD/stubs/ptyioctl/bin/libptyioctl.so"
 dotnet build HomeAutomation.slnx -nologo -v:q
 log=$(mktemp)
 status=0
