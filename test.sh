@@ -3,7 +3,7 @@
 # project inside stubs/netns.sh (loopback only) under a virtual display.
 set -euo pipefail
 cd "$(dirname "$0")"
-packages="mono-devel libmono-system-windows-forms4.0-cil xvfb xauth iproute2 socat gcc libc6-dev"
+packages="mono-devel libmono-system-windows-forms4.0-cil xvfb xauth iproute2 socat gcc libc6-dev mosquitto mosquitto-clients openssl"
 missing=""
 for p in $packages; do dpkg -s "$p" >/dev/null 2>&1 || missing="$missing $p"; done
 if [ -n "$missing" ]; then
