@@ -11,8 +11,10 @@ if [ -n "$missing" ]; then
   DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $missing >/dev/null
 fi
 export DOTNET_CLI_TELEMETRY_OPTOUT=1 DOTNET_NOLOGO=1 MONO_IOMAP=all
-mkdir -p stubs/ptyioctl/bin
+mkdir -p stubs/ptyioctl/bin stubs/win32/bin
 gcc -shared -fPIC -o stubs/ptyioctl/bin/libptyioctl.so stubs/ptyioctl/ptyioctl.c -ldl
+gcc -shared -fPIC -o stubs/win32/bin/libkernel32.so stubs/win32/kernel32.c
+gcc -shared -fPIC -o stubs/win32/bin/libuser32.so stubs/win32/user32.c
 export LD_PRELOAD="$PWD/stubs/ptyioctl/bin/libptyioctl.so"
 dotnet build HomeAutomation.slnx -nologo -v:q
 log=$(mktemp)

@@ -44,7 +44,7 @@ public class phalexawemo : IPHAlexaWemo
         {
             using (Socket socket = new Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.IP))
             {
-                socket.Connect("8.8.8.8", 65530);
+                socket.Connect(Environment.GetEnvironmentVariable("PH_PROBE_IP") ?? "8.8.8.8", 65530);
                 IPEndPoint endPoint = socket.LocalEndPoint as IPEndPoint;
                 localIP = endPoint.Address;
             }
@@ -364,6 +364,7 @@ public class phalexawemo : IPHAlexaWemo
         {
             MCastListen.Shutdown(SocketShutdown.Both);
         }
+        catch (SocketException) { }   // a socket that is not connected cannot be shut down
         finally
         {
             MCastListen.Close();       
@@ -373,6 +374,7 @@ public class phalexawemo : IPHAlexaWemo
         {
             MCastRespond.Shutdown(SocketShutdown.Both);
         }
+        catch (SocketException) { }
         finally
         {
             MCastRespond.Close();       
@@ -385,6 +387,7 @@ public class phalexawemo : IPHAlexaWemo
             {
                 HTTPListen[i].Connection.Shutdown(SocketShutdown.Both);
             }
+            catch (SocketException) { }
             finally
             {
                 HTTPListen[i].Connection.Close();       
