@@ -1,69 +1,14 @@
 using System;
-using System.Diagnostics;
 using System.IO;
 using System.Net;
 using System.Net.Sockets;
 using System.Text;
 using System.Threading;
+using PowerHome.Tests;
 using Xunit;
 
 namespace PH_AlexaWemo.Tests
 {
-    /// <summary>
-    /// The example host (PowerHome's part) running the plug-in in a process of its own, with
-    /// stubs/win32 as PowerHome: its output holds PowerHome's lines and the answers to commands.
-    /// Runs inside stubs/netns.sh.
-    /// </summary>
-    class PowerHomeRun : IDisposable
-    {
-        public readonly string Ini = Path.GetTempFileName();
-        readonly Process process;
-        readonly StringBuilder output = new StringBuilder();
-
-        public PowerHomeRun(string ini, string formulaResult = null)
-        {
-            File.WriteAllText(Ini, ini);
-            string dir = AppDomain.CurrentDomain.BaseDirectory;
-            ProcessStartInfo psi = new ProcessStartInfo("mono", Path.Combine(dir, "PHAlexaWemo.Example.exe") + " " + Ini)
-            {
-                UseShellExecute = false,
-                RedirectStandardInput = true,
-                RedirectStandardOutput = true
-            };
-            psi.EnvironmentVariables["LD_LIBRARY_PATH"] = Path.GetFullPath(Path.Combine(dir, "../../../../../stubs/win32/bin"));
-            psi.EnvironmentVariables["PH_PROBE_IP"] = "127.0.0.1";
-            psi.EnvironmentVariables.Remove("PH_FORMULA_RESULT");
-            if (formulaResult != null) psi.EnvironmentVariables["PH_FORMULA_RESULT"] = formulaResult;
-            process = Process.Start(psi);
-            process.OutputDataReceived += (s, e) => { lock (output) output.Append(e.Data + "\n"); };
-            process.BeginOutputReadLine();
-            WaitFor("PHPI_Enable: ");
-        }
-
-        public string Output { get { lock (output) return output.ToString(); } }
-
-        public string WaitFor(string text, int waitMs = 5000)
-        {
-            for (int i = 0; i < waitMs / 50 && !Output.Contains(text); i++) Thread.Sleep(50);
-            Assert.Contains(text, Output);
-            return Output;
-        }
-
-        public void Command(string line)
-        {
-            process.StandardInput.WriteLine(line);
-        }
-
-        // End of input: PHPI_Disable and PHPI_Close.
-        public void Dispose()
-        {
-            process.StandardInput.Close();
-            if (!process.WaitForExit(5000)) process.Kill();
-            process.WaitForExit();
-            File.Delete(Ini);
-        }
-    }
-
     public class PHAlexaWemoTests
     {
         static int FreePort()
@@ -136,28 +81,27 @@ namespace PH_AlexaWemo.Tests
         public void InitData_Commands_AndCloseClosesEverySocket()
         {
             string output;
-            PowerHomeRun ph = new PowerHomeRun(Ini(1));
+            PowerHomeRun ph = new PowerHomeRun("PHAlexaWemo.Example.exe", Ini(1));
             using (ph)
             {
-                ph.WaitFor("PHPI_InitData: 0");
+                ph.WaitFor("PHPI_InitData: 0\nPHPI_Enable: 0\nPHPI_Status: 1\n");
                 ph.WaitFor("Device Count: 3\nLocal IP: 127.0.0.1\nStarting Port: " + Start + "\nUPNP Listener IP: 0.0.0.0\nDebug: 1");
                 ph.WaitFor("PowerHome 1003: ph_pitrigger('ALEXAWEMO',255,1,0,0,0,'Successfully created HTTP server on 127.0.0.1:" + Port2 + " for device 2','')");
                 ph.WaitFor("'Successfully created UPNP Multicast listener socket on 0.0.0.0:1900'");
-                ph.Command("0,0,0,,");
+                int answer = ph.Command("0,0,0,,");
                 ph.WaitFor("*Device 3*\nDevice Name: Fan\nDevice IP: 127.0.0.1\nDevice Port: " + Port3 + "\nDevice Type: Socket");
                 ph.WaitFor("*Device 1*\nDevice Name: Kitchen Light\nDevice IP: 127.0.0.1\nDevice Port: " + Port1);
-                ph.Command("0,2,0,,");
-                ph.WaitFor("Device Type: Dimmer\nDevice UUID: ");
+                answer = ph.Command("0,2,0,,");
+                ph.WaitFor("Device Type: Dimmer\nDevice UUID: ", answer);
                 ph.WaitFor("Device On Action Type: 4\nDevice Off Action Type: 8\nDevice Status Action Type: 0\nDevice On Action: LIVING ON\nDevice Off Action: ph_setglobal_s('L','OFF')");
-                ph.Command("0,4,0,,");
-                ph.WaitFor("Invalid Device number requested. Valid Device Numbers are from 1 to 3");
-                ph.Command("5,0,0,,");
-                output = ph.WaitFor("Not Supported");
+                Assert.Equal("Invalid Device number requested. Valid Device Numbers are from 1 to 3", ph.Ask("0,4,0,,"));
+                Assert.Equal("Not Supported", ph.Ask("5,0,0,,"));
+                output = ph.Output;
             }
             Assert.Equal(2, output.Split(new[] { "*Device 2*" }, StringSplitOptions.None).Length - 1);
             Assert.DoesNotContain(",256,", output);
             // End of input: PHPI_Disable, then PHPI_Close closes the listeners.
-            Assert.Contains("PHPI_Disable: 0\nPHPI_Close: 0\n", ph.Output);
+            Assert.Contains("PHPI_Disable: 0\nPHPI_Status: 0\nPHPI_Close: 0\n", ph.Output);
             foreach (int port in new[] { Port1, Port2, Port3 }) Assert.Throws<SocketException>(() => new TcpClient("127.0.0.1", port));
         }
 
@@ -168,14 +112,14 @@ namespace PH_AlexaWemo.Tests
             taken.Start();
             try
             {
-                using (PowerHomeRun ph = new PowerHomeRun(Ini(0)))
+                using (PowerHomeRun ph = new PowerHomeRun("PHAlexaWemo.Example.exe", Ini(0)))
                 {
                     ph.WaitFor("PHPI_InitData: 1");
                     Assert.DoesNotContain("PowerHome 1003", ph.Output);
                 }
             }
             finally { taken.Stop(); }
-            using (PowerHomeRun ph = new PowerHomeRun(Ini(2, "", "not-an-address")))
+            using (PowerHomeRun ph = new PowerHomeRun("PHAlexaWemo.Example.exe", Ini(2, "", "not-an-address")))
             {
                 ph.WaitFor("PHPI_InitData: 2");
                 ph.WaitFor("ph_pitrigger('ALEXAWEMO',256,3,0,0,0,'Error initializing UPNP Multicast listener socket on not-an-address:1900'");
@@ -186,7 +130,7 @@ namespace PH_AlexaWemo.Tests
         [Fact]
         public void MSearch_OneReplyPerDevice_AndUpnpDevicesFilter()
         {
-            using (PowerHomeRun ph = new PowerHomeRun(Ini(0)))
+            using (PowerHomeRun ph = new PowerHomeRun("PHAlexaWemo.Example.exe", Ini(0)))
             {
                 foreach (string st in new[] { "ssdp:all", "upnp:rootdevice", "urn:Belkin:device:**" })
                 {
@@ -200,7 +144,7 @@ namespace PH_AlexaWemo.Tests
                 Assert.Empty(MSearch("urn:Belkin:service:basicevent:1"));
                 Assert.Empty(MSearch("ssdp:all", ""));
             }
-            using (PowerHomeRun ph = new PowerHomeRun(Ini(0, "1,3")))
+            using (PowerHomeRun ph = new PowerHomeRun("PHAlexaWemo.Example.exe", Ini(0, "1,3")))
             {
                 string[] replies = MSearch("ssdp:all");
                 Assert.Equal(2, replies.Length);
@@ -211,13 +155,12 @@ namespace PH_AlexaWemo.Tests
         [Fact]
         public void HttpDescriptions_AndUnknownRequest()
         {
-            using (PowerHomeRun ph = new PowerHomeRun(Ini(0)))
+            using (PowerHomeRun ph = new PowerHomeRun("PHAlexaWemo.Example.exe", Ini(0)))
             {
                 string setup = Http(Port2, "GET /setup.xml HTTP/1.1\r\nHost: x\r\n\r\n");
                 Assert.StartsWith("HTTP/1.1 200 OK\r\n", setup);
                 Assert.Contains("<deviceType>urn:Belkin:device:dimmer:1</deviceType>\r\n<friendlyName>Living Room</friendlyName>", setup);
-                ph.Command("0,2,0,,");
-                string serial = ph.WaitFor("Device Serial: ").Split(new[] { "Device Serial: " }, StringSplitOptions.None)[1].Split('\n')[0];
+                string serial = ph.WaitFor("Device Serial: ", ph.Command("0,2,0,,")).Split(new[] { "Device Serial: " }, StringSplitOptions.None)[1].Split('\n')[0];
                 Assert.Contains("<serialNumber>" + serial + "</serialNumber>\r\n<UDN>uuid:Dimmer-1_0-" + serial + "</UDN>", setup);
                 Assert.Contains("<deviceType>urn:Belkin:device:controllee:1</deviceType>", Http(Port1, "GET /setup.xml HTTP/1.1\r\n\r\n"));
                 Assert.Contains("<name>GetBinaryState</name>", Http(Port1, "GET /eventservice.xml HTTP/1.1\r\n\r\n"));
@@ -229,7 +172,7 @@ namespace PH_AlexaWemo.Tests
         [Fact]
         public void SetBinaryState_SendsActions_GetBinaryStateAnswers()
         {
-            using (PowerHomeRun ph = new PowerHomeRun(Ini(0), "1"))
+            using (PowerHomeRun ph = new PowerHomeRun("PHAlexaWemo.Example.exe", Ini(0), "1"))
             {
                 Assert.Contains("<BinaryState>1</BinaryState></u:GetBinaryStateResponse>", Soap(Port1, "SetBinaryState", 1));
                 ph.WaitFor("PowerHome 1001: ph_devicecontrol('X10+A1+ON')\n");

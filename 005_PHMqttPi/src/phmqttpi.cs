@@ -82,7 +82,7 @@ namespace PH_MqttPi
                 // interface, so LocalEndPoint gives the address that is routed outward.
                 using (Socket socket = new Socket(AddressFamily.InterNetwork, SocketType.Dgram, 0))
                 {
-                    socket.Connect("8.8.8.8", 65530);
+                    socket.Connect(Environment.GetEnvironmentVariable("PH_PROBE_IP") ?? "8.8.8.8", 65530);
                     IPEndPoint endPoint = socket.LocalEndPoint as IPEndPoint;
                     localIP = endPoint.Address; 
                 }
@@ -321,13 +321,15 @@ namespace PH_MqttPi
                 sEntry = ((PHConstants.GetPrivateProfileString("setup", "willflag", sDefault, sTemp, MAX_BUFFER, sINIPath)) == 0) ? string.Empty : sTemp.ToString();
                 iWillFlag = (string.IsNullOrWhiteSpace(sEntry) ? 0 : Convert.ToInt32(sEntry));
 
+                sEntry = ((PHConstants.GetPrivateProfileString("setup", "publishprefix", sDefault, sTemp, MAX_BUFFER, sINIPath)) == 0) ? string.Empty : sTemp.ToString();
+                sPubPrefix = (string.IsNullOrWhiteSpace(sEntry) ? string.Empty : sEntry);
+
                 sEntry = ((PHConstants.GetPrivateProfileString("setup", "willtopic", sDefault, sTemp, MAX_BUFFER, sINIPath)) == 0) ? string.Empty : sTemp.ToString();
-                // A leading $ skips the publish prefix. sPubPrefix is read later in this method,
-                // so here it is still unset on the first load.
+                // A leading $ skips the publish prefix, which is read just above.
                 sWillTopic = (string.IsNullOrWhiteSpace(sEntry) ? string.Empty : (sEntry.Substring(0, 1) == "$") ? sEntry.Substring(1) : sPubPrefix + sEntry);
                 // A will topic holding + or # is blanked out, and a blank will topic turns the
                 // whole will off when connecting.
-                sWillTopic = (string.IsNullOrWhiteSpace((sWillTopic)) || RegExSnap(@"^[\$]?[^#\+]+$", "true", sWillTopic, 1, 1, 0, ref iMatchStart, ref iMatchLength) != "true" ? string.Empty : sWillTopic);
+                sWillTopic = (string.IsNullOrWhiteSpace((sWillTopic)) || RegExSnap(@"^([\$]?[^#\+]+)$", "true", sWillTopic, 1, 1, 0, ref iMatchStart, ref iMatchLength) != "true" ? string.Empty : sWillTopic);
 
 
                 sEntry = ((PHConstants.GetPrivateProfileString("setup", "willqos", sDefault, sTemp, MAX_BUFFER, sINIPath)) == 0) ? string.Empty : sTemp.ToString();
@@ -349,9 +351,6 @@ namespace PH_MqttPi
                 // Values outside the UInt16 range fall back to 60, which keeps the cast in
                 // PHPI_Enable from wrapping.
                 iKeepAlivePeriod = (iKeepAlivePeriod < 0 || iKeepAlivePeriod > 65535 ? 60 : iKeepAlivePeriod);
-
-                sEntry = ((PHConstants.GetPrivateProfileString("setup", "publishprefix", sDefault, sTemp, MAX_BUFFER, sINIPath)) == 0) ? string.Empty : sTemp.ToString();
-                sPubPrefix = (string.IsNullOrWhiteSpace(sEntry) ? string.Empty : sEntry);
 
                 sEntry = ((PHConstants.GetPrivateProfileString("setup", "subscribeprefix", sDefault, sTemp, MAX_BUFFER, sINIPath)) == 0) ? string.Empty : sTemp.ToString();
                 sSubPrefix = (string.IsNullOrWhiteSpace(sEntry) ? string.Empty : sEntry);
@@ -863,7 +862,7 @@ namespace PH_MqttPi
                         // A leading $ skips the publish prefix. A null or empty sData1 throws here
                         // and is reported as a publish error.
                         sData1 = (sData1.Substring(0, 1) == "$" ? sData1.Substring(1) : sPubPrefix + sData1);
-                        if (RegExSnap(@"^[\$]?[^#\+]+$", "true", sData1, 1, 1, 0, ref iMatchStart, ref iMatchLength) != "true" || string.IsNullOrWhiteSpace(sData1)) { return "*ERROR - Invalid Topic"; }
+                        if (RegExSnap(@"^([\$]?[^#\+]+)$", "true", sData1, 1, 1, 0, ref iMatchStart, ref iMatchLength) != "true" || string.IsNullOrWhiteSpace(sData1)) { return "*ERROR - Invalid Topic"; }
                         if (string.IsNullOrWhiteSpace(sData2)) { return "*ERROR - Message cannot be empty"; }
 
                         lData1 = (lData1 >= 0 && lData1 <= 2 ? lData1 : 0);
