@@ -229,7 +229,15 @@ namespace uPLibrary.Networking.M2Mqtt
                     inflight[id] = new Inflight { Header = header, Body = body.ToArray(), SentAt = DateTime.UtcNow };
                 }
             }
-            Send(header, body.ToArray());
+            try
+            {
+                Send(header, body.ToArray());
+            }
+            catch (Exception)
+            {
+                lock (inflight) inflight.Remove(id);
+                throw;
+            }
             if (qosLevel == 0) Raise(() => MqttMsgPublished?.Invoke(this, new MqttMsgPublishedEventArgs(id, true)));
             return id;
         }
