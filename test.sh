@@ -3,7 +3,7 @@
 # project inside stubs/netns.sh (loopback only) under a virtual display.
 set -euo pipefail
 cd "$(dirname "$0")"
-packages="mono-devel libmono-system-windows-forms4.0-cil xvfb xauth iproute2 socat gcc libc6-dev mosquitto mosquitto-clients openssl"
+packages="mono-devel libmono-system-windows-forms4.0-cil xvfb xauth iproute2 socat gcc libc6-dev mosquitto mosquitto-clients openssl curl"
 missing=""
 for p in $packages; do dpkg -s "$p" >/dev/null 2>&1 || missing="$missing $p"; done
 if [ -n "$missing" ]; then
@@ -15,8 +15,8 @@ mkdir -p stubs/ptyioctl/bin stubs/win32/bin
 gcc -shared -fPIC -o stubs/ptyioctl/bin/libptyioctl.so stubs/ptyioctl/ptyioctl.c -ldl
 gcc -shared -fPIC -o stubs/win32/bin/libkernel32.so stubs/win32/kernel32.c
 gcc -shared -fPIC -o stubs/win32/bin/libuser32.so stubs/win32/user32.c
-export LD_PRELOAD="$PWD/stubs/ptyioctl/bin/libptyioctl.so"
 dotnet build HomeAutomation.slnx -nologo -v:q
+export LD_PRELOAD="$PWD/stubs/ptyioctl/bin/libptyioctl.so"
 log=$(mktemp)
 status=0
 stubs/netns.sh xvfb-run -a sh -c 's=0; for t in */tests/*.*proj; do dotnet test "$t" --no-build -nologo || s=1; done; exit $s' 2>&1 | tee "$log" || status=1
