@@ -29,7 +29,7 @@ Friend Class Host
         AddHandler Server.OnError, Sub(i, errloc, errnum, errtext) events.Add("error " & i & " " & errloc)
         Assert.Equal(0S, Server.Init(ip, Port, maxClients, timeout, flags))
         ' The listener binds on its own thread.
-        Thread.Sleep(300)
+        Thread.Sleep(500)
     End Sub
 
     ''' <summary>Waits up to waitMs for the event, passing over others.</summary>

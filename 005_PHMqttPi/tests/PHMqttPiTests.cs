@@ -87,7 +87,8 @@ namespace PH_MqttPi.Tests
                 using (ph)
                 {
                     // Triggers come from the client's thread and may fall between the host's lines.
-                    ph.WaitFor("PHPI_InitData: 0\nPHPI_Enable: 0\n");
+                    ph.WaitFor("PHPI_InitData: 0\n");
+                    ph.WaitFor("PHPI_Enable: 0\n");
                     ph.WaitFor("PHPI_Status: 1\n");
                     Assert.Contains("as powerhome-test (p2, c1, k30, u'user')", broker.Log);
                     ph.WaitFor("PowerHome 1003: ph_pitrigger('MQTTPI',255,3,0,1,0,'MQTT topic(s) subscribed','1,0,2,1,0')\n");
