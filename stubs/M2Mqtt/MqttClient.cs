@@ -399,6 +399,8 @@ namespace uPLibrary.Networking.M2Mqtt
 
         private void Handle(int header, byte[] body)
         {
+            // Acknowledgements start with the packet id they answer.
+            ushort packetId = body.Length >= 2 ? ReadId(body, 0) : (ushort)0;
             switch (header & 0xF0)
             {
                 case CONNACK:
@@ -430,31 +432,31 @@ namespace uPLibrary.Networking.M2Mqtt
                     break;
                 case PUBACK:
                 case PUBCOMP:
-                    Acknowledged(ReadId(body, 0));
+                    Acknowledged(packetId);
                     break;
                 case PUBREC:
                     lock (inflight)
                     {
                         Inflight m;
-                        if (inflight.TryGetValue(ReadId(body, 0), out m))
+                        if (inflight.TryGetValue(packetId, out m))
                         {
                             m.Released = true;
                             m.SentAt = DateTime.UtcNow;
                         }
                     }
-                    SendId(PUBREL, ReadId(body, 0));
+                    SendId(PUBREL, packetId);
                     break;
                 case PUBREL & 0xF0:
-                    lock (receivedQos2) receivedQos2.Remove(ReadId(body, 0));
-                    SendId(PUBCOMP, ReadId(body, 0));
+                    lock (receivedQos2) receivedQos2.Remove(packetId);
+                    SendId(PUBCOMP, packetId);
                     break;
                 case SUBACK:
                     byte[] granted = new byte[body.Length - 2];
                     Array.Copy(body, 2, granted, 0, granted.Length);
-                    Raise(() => MqttMsgSubscribed?.Invoke(this, new MqttMsgSubscribedEventArgs(ReadId(body, 0), granted)));
+                    Raise(() => MqttMsgSubscribed?.Invoke(this, new MqttMsgSubscribedEventArgs(packetId, granted)));
                     break;
                 case UNSUBACK:
-                    Raise(() => MqttMsgUnsubscribed?.Invoke(this, new MqttMsgUnsubscribedEventArgs(ReadId(body, 0))));
+                    Raise(() => MqttMsgUnsubscribed?.Invoke(this, new MqttMsgUnsubscribedEventArgs(packetId)));
                     break;
             }
         }
