@@ -96,6 +96,7 @@ namespace uPLibrary.Networking.M2Mqtt
         private TcpClient tcp;
         private Stream stream;
         private BlockingCollection<Action> events;
+        private Thread dispatcher;
         private ManualResetEvent closed;
         private byte connackCode;
         private ushort lastId;
@@ -182,7 +183,8 @@ namespace uPLibrary.Networking.M2Mqtt
                 closed = new ManualResetEvent(false);
             }
             connack.Reset();
-            new Thread(Dispatch) { IsBackground = true }.Start(events);
+            dispatcher = new Thread(Dispatch) { IsBackground = true };
+            dispatcher.Start(events);
             new Thread(Receive) { IsBackground = true }.Start(newStream);
             Send(CONNECT, body.ToArray());
             if (!connack.WaitOne(Settings.TimeoutOnConnection))
@@ -200,12 +202,15 @@ namespace uPLibrary.Networking.M2Mqtt
             return 0;
         }
 
-        // Does nothing when the client is not connected.
+        // Does nothing when the client is not connected; else returns once the connection's
+        // events, ConnectionClosed the last, have been raised.
         public void Disconnect()
         {
             if (!IsConnected) return;
+            Thread raising = dispatcher;
             Send(DISCONNECT, new byte[0]);
             Close();
+            if (Thread.CurrentThread != raising) raising.Join();
         }
 
         /// <summary>
