@@ -39,4 +39,12 @@ Module Program
         Console.WriteLine("ConnectionClosed")
     End Sub
 
+    Private Sub mqtt_MethodError() Handles mqtt.MethodError
+        Console.WriteLine("MethodError")
+    End Sub
+
+    Private Sub mqtt_GetSetError() Handles mqtt.GetSetError
+        Console.WriteLine("GetSetError")
+    End Sub
+
 End Module

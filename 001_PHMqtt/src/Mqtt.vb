@@ -240,9 +240,8 @@ Public Class Mqtt
             Try
                 Return "1.0.0"
             Catch ex As Exception
-                Return ""
-            Finally
                 GetSetErrorHandler()
+                Return ""
             End Try
 
         End Get
@@ -257,9 +256,8 @@ Public Class Mqtt
             Try
                 Return client.IsConnected
             Catch ex As Exception
-                Return False
-            Finally
                 GetSetErrorHandler()
+                Return False
             End Try
 
         End Get
@@ -274,9 +272,8 @@ Public Class Mqtt
             Try
                 Return client.CleanSession
             Catch ex As Exception
-                Return False
-            Finally
                 GetSetErrorHandler()
+                Return False
             End Try
 
         End Get
@@ -291,9 +288,8 @@ Public Class Mqtt
             Try
                 Return client.ClientId
             Catch ex As Exception
-                Return ""
-            Finally
                 GetSetErrorHandler()
+                Return ""
             End Try
 
         End Get
@@ -317,9 +313,8 @@ Public Class Mqtt
                         Return 0
                 End Select
             Catch ex As Exception
-                Return -1
-            Finally
                 GetSetErrorHandler()
+                Return -1
             End Try
 
         End Get
@@ -335,8 +330,6 @@ Public Class Mqtt
                 End Select
 
             Catch ex As Exception
-
-            Finally
                 GetSetErrorHandler()
             End Try
 
@@ -355,9 +348,8 @@ Public Class Mqtt
                 Dim my_settings As MqttSettings = client.Settings
                 Return my_settings.AttemptsOnRetry
             Catch ex As Exception
-                Return -1
-            Finally
                 GetSetErrorHandler()
+                Return -1
             End Try
 
         End Get
@@ -373,9 +365,8 @@ Public Class Mqtt
                 Dim my_settings As MqttSettings = client.Settings
                 Return my_settings.DelayOnRetry
             Catch ex As Exception
-                Return -1
-            Finally
                 GetSetErrorHandler()
+                Return -1
             End Try
 
         End Get
@@ -391,9 +382,8 @@ Public Class Mqtt
                 Dim my_settings As MqttSettings = client.Settings
                 Return my_settings.InflightQueueSize
             Catch ex As Exception
-                Return -1
-            Finally
                 GetSetErrorHandler()
+                Return -1
             End Try
 
         End Get
@@ -409,9 +399,8 @@ Public Class Mqtt
                 Dim my_settings As MqttSettings = client.Settings
                 Return my_settings.Port
             Catch ex As Exception
-                Return -1
-            Finally
                 GetSetErrorHandler()
+                Return -1
             End Try
 
         End Get
@@ -427,9 +416,8 @@ Public Class Mqtt
                 Dim my_settings As MqttSettings = client.Settings
                 Return my_settings.SslPort
             Catch ex As Exception
-                Return -1
-            Finally
                 GetSetErrorHandler()
+                Return -1
             End Try
 
         End Get
@@ -445,9 +433,8 @@ Public Class Mqtt
                 Dim my_settings As MqttSettings = client.Settings
                 Return my_settings.TimeoutOnConnection
             Catch ex As Exception
-                Return -1
-            Finally
                 GetSetErrorHandler()
+                Return -1
             End Try
 
         End Get
@@ -464,9 +451,8 @@ Public Class Mqtt
                 Dim my_settings As MqttSettings = client.Settings
                 Return my_settings.TimeoutOnReceiving
             Catch ex As Exception
-                Return -1
-            Finally
                 GetSetErrorHandler()
+                Return -1
             End Try
 
         End Get
@@ -481,9 +467,8 @@ Public Class Mqtt
             Try
                 Return client.WillFlag
             Catch ex As Exception
-                Return False
-            Finally
                 GetSetErrorHandler()
+                Return False
             End Try
 
         End Get
@@ -498,9 +483,8 @@ Public Class Mqtt
             Try
                 Return client.WillMessage
             Catch ex As Exception
-                Return ""
-            Finally
                 GetSetErrorHandler()
+                Return ""
             End Try
 
         End Get
@@ -515,9 +499,8 @@ Public Class Mqtt
             Try
                 Return client.WillQosLevel
             Catch ex As Exception
-                Return -1
-            Finally
                 GetSetErrorHandler()
+                Return -1
             End Try
 
         End Get
@@ -532,9 +515,8 @@ Public Class Mqtt
             Try
                 Return client.WillTopic
             Catch ex As Exception
-                Return ""
-            Finally
                 GetSetErrorHandler()
+                Return ""
             End Try
 
         End Get
@@ -690,6 +672,9 @@ Public Class Mqtt
                 client_cert = New X509Certificate(clientcert)
             End If
 
+            ' A client from an earlier Init is disconnected first, so it raises no more events.
+            If client IsNot Nothing Then client.Disconnect()
+
             ' create client instance 
             client = New MqttClient(server, port, secure, ca_cert, client_cert, mysslprotocol)
             AddHandler client.ConnectionClosed, AddressOf client_ConnectionClosed
@@ -702,9 +687,8 @@ Public Class Mqtt
             Return 0
 
         Catch ex As Exception
-            Return -1
-        Finally
             MethodErrorHandler()
+            Return -1
         End Try
 
     End Function
@@ -730,10 +714,8 @@ Public Class Mqtt
 
         Catch ex As Exception
 
-            Return -1
-
-        Finally
             MethodErrorHandler()
+            Return -1
         End Try
     End Function
 
@@ -745,9 +727,8 @@ Public Class Mqtt
             client.Disconnect()
 
         Catch ex As Exception
-            Return -1
-        Finally
             MethodErrorHandler()
+            Return -1
         End Try
 
         ' Reached only when Disconnect did not throw, because the Catch returns -1 first.
@@ -763,9 +744,8 @@ Public Class Mqtt
             Return client.Publish(topic, System.Text.Encoding.UTF8.GetBytes(msg), Convert.ToByte(qoslvl), retain)
 
         Catch ex As Exception
-            Return -1
-        Finally
             MethodErrorHandler()
+            Return -1
         End Try
 
     End Function
@@ -792,9 +772,8 @@ Public Class Mqtt
             Return client.Subscribe(topics, qos)
 
         Catch ex As Exception
-            Return -1
-        Finally
             MethodErrorHandler()
+            Return -1
         End Try
 
     End Function
@@ -807,9 +786,8 @@ Public Class Mqtt
             Return client.Unsubscribe(topics)
 
         Catch ex As Exception
-            Return -1
-        Finally
             MethodErrorHandler()
+            Return -1
         End Try
 
     End Function
@@ -820,12 +798,12 @@ Public Class Mqtt
             ' Unlike the other methods, this returns 1 on failure, not -1.
             client.Disconnect()
         Catch ex As Exception
+            MethodErrorHandler()
             Return 1
         Finally
             ' Runs even when Disconnect throws, so after UnLoad every member returns its error
             ' value until Init is called again.
             client = Nothing
-            MethodErrorHandler()
         End Try
 
         Return 0

@@ -125,6 +125,9 @@ Public Class MqttTests
             Assert.Equal(0, c.Disconnect())
             Assert.Equal("closed", host.NextEvent())
             Assert.False(c.IsConnected)
+            ' Calls that succeed raise no error event.
+            Assert.Equal(0, host.MethodErrors)
+            Assert.Equal(0, host.GetSetErrors)
 
             ' A broker that goes away closes the other connection.
             broker.Dispose()
