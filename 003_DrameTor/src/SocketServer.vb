@@ -106,11 +106,10 @@ Partial Public Class SocketServer : Inherits UserControl
 
 #Region "Private parts"
     ''' <summary>
-    ''' Shared by every instance: the listen loop waits on it after each BeginAccept, and
-    ''' WebSocketAccept or StopServer sets it. Two servers in one process therefore wake each
-    ''' other's loops.
+    ''' Each server has its own: the listen loop waits on it after each BeginAccept, and
+    ''' WebSocketAccept or StopServer sets it.
     ''' </summary>
-    Public Shared allDone As New ManualResetEvent(False)
+    Private allDone As New ManualResetEvent(False)
 
     ''' <summary>
     ''' A Thread can be started only once, so a second Init on the same instance throws, and Init
@@ -270,7 +269,8 @@ Partial Public Class SocketServer : Inherits UserControl
             ServerSocket.Shutdown(SocketShutdown.Both)
         Catch ex As Exception
         Finally
-            ServerSocket.Close()
+            ' Before Init, after a failed listen setup or on a second stop there is no listener.
+            If ServerSocket IsNot Nothing Then ServerSocket.Close()
             ServerSocket = Nothing
             ' Wakes the listen loop so it sees bShutdown and exits.
             allDone.Set()
@@ -433,9 +433,13 @@ Partial Public Class SocketServer : Inherits UserControl
     End Sub
 
     Public Sub WebSocketAccept(ar As IAsyncResult)
-        Dim i As Short
+        Dim i As Short = -1
 
         Try
+            ' The connection is taken before a slot is claimed, so a failed accept (the listener
+            ' closed by StopServer) leaves every slot free.
+            Dim listener As Socket = CType(ar.AsyncState, Socket)
+            Dim accepted As Socket = listener.EndAccept(ar)
             For i = 0 To iMaxClients - 1
                 With Clients(i)
                     ' iSocknum doubles as the in-use flag and the slot's own index: -1 means free,
@@ -450,10 +454,10 @@ Partial Public Class SocketServer : Inherits UserControl
             Next
             If i >= iMaxClients Then
                 RaiseEvent OnError(-1, 2, 0, "No available clients for WebSocketAccept")
+                accepted.Close()
                 Return
             End If
-            Dim listener As Socket = CType(ar.AsyncState, Socket)
-            Clients(i).s = listener.EndAccept(ar)
+            Clients(i).s = accepted
             Clients(i).remoteendpoint = CType(Clients(i).s.RemoteEndPoint, IPEndPoint)
 
             RaiseEvent OnAccept(i, Clients(i).remoteendpoint.Address.ToString)
@@ -482,6 +486,8 @@ Partial Public Class SocketServer : Inherits UserControl
                 Return
             End If
 
+            ' Data keeps the client from being dropped as idle.
+            ws.lTickCount = DateTime.UtcNow.Ticks
             ' The slot may have been freed meanwhile, leaving iSocknum at -1.
             If iIndex >= 0 And iIndex < iMaxClients Then
                 RaiseEvent OnRead(iIndex, ws.iBytesRead)
@@ -502,6 +508,7 @@ Partial Public Class SocketServer : Inherits UserControl
             iIndex = ws.iSocknum
 
             iResult = ws.s.EndSend(ar)
+            ws.lTickCount = DateTime.UtcNow.Ticks
             If iIndex >= 0 And iIndex < iMaxClients Then
                 RaiseEvent OnSendComplete(iIndex, iResult)
             End If
@@ -528,27 +535,30 @@ Partial Public Class SocketServer : Inherits UserControl
             RaiseEvent OnDisconnect(iIndex)
         End If
 
-        With Clients(iIndex)
-            If .iSocknum >= 0 Then
-                ' shutdown and close the old connection
-                Try
-                    ' The slot is marked free before Shutdown, so it is released even if Shutdown
-                    ' throws. Then 1 is returned instead of 0, and Finally still closes the
-                    ' socket.
-                    .remoteendpoint = Nothing
-                    .iSocknum = -1
-                    .iBytesRead = 0
-                    .lTickCount = 0
-                    .s.Shutdown(SocketShutdown.Both)
-                    Return 0
-                Catch ex As Exception
-                Finally
-                    ' A slot claimed by an accept whose EndAccept then failed holds no socket.
-                    If .s IsNot Nothing Then .s.Close()
-                    .s = Nothing
-                End Try
-            End If
-            Return 1
-        End With
+        ' The timer and an I/O callback can free the same slot at once; one at a time does it.
+        SyncLock Clients(iIndex)
+            With Clients(iIndex)
+                If .iSocknum >= 0 Then
+                    ' shutdown and close the old connection
+                    Try
+                        ' The slot is marked free before Shutdown, so it is released even if Shutdown
+                        ' throws. Then 1 is returned instead of 0, and Finally still closes the
+                        ' socket.
+                        .remoteendpoint = Nothing
+                        .iSocknum = -1
+                        .iBytesRead = 0
+                        .lTickCount = 0
+                        .s.Shutdown(SocketShutdown.Both)
+                        Return 0
+                    Catch ex As Exception
+                    Finally
+                        ' A slot that an accept has just claimed may not hold its socket yet.
+                        If .s IsNot Nothing Then .s.Close()
+                        .s = Nothing
+                    End Try
+                End If
+                Return 1
+            End With
+        End SyncLock
     End Function
 End Class

@@ -136,6 +136,18 @@ Public Class SocketServerTests
                 Assert.Equal("still", Receive(client))
             End Using
         End Using
+        ' A client that keeps sending is not idle: each read starts its timeout again.
+        Using host As New Host(1, 2, 1)
+            Using client As TcpClient = host.Connect()
+                Assert.True(host.WaitFor("accept 0 127.0.0.1"))
+                For i As Integer = 1 To 10
+                    client.GetStream().Write(Text.Encoding.ASCII.GetBytes("x"), 0, 1)
+                    Assert.True(host.WaitFor("read 0 1"))
+                    Assert.Equal(0, host.Server.ClientReadMore(0))
+                    Thread.Sleep(400)
+                Next
+            End Using
+        End Using
     End Sub
 
     <Fact>
@@ -144,6 +156,8 @@ Public Class SocketServerTests
             Using first As TcpClient = host.Connect(), second As TcpClient = host.Connect()
                 Assert.True(host.WaitFor("accept 0 127.0.0.1"))
                 Assert.True(host.WaitFor("error -1 2"))
+                ' The connection there is no slot for is closed, not left waiting.
+                Assert.Equal("", Receive(second))
             End Using
         End Using
     End Sub
@@ -160,6 +174,8 @@ Public Class SocketServerTests
         Assert.Throws(Of SocketException)(Function() host.Connect())
 
         Dim idle As New Host(3, 60, 0)
+        Assert.Equal(0, idle.Server.StopServer())
+        ' A second stop finds no listener and still returns 0.
         Assert.Equal(0, idle.Server.StopServer())
         Thread.Sleep(300)
         Assert.Throws(Of SocketException)(Function() idle.Connect())
