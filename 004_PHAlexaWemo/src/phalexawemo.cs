@@ -383,6 +383,7 @@ public class phalexawemo : IPHAlexaWemo
         // close the HTTP sockets
         for (int i=0 ; i < iDeviceCnt ; i++)
         {
+            if (HTTPListen[i] == null) break;   // InitData stopped at a device it could not listen for
             try 
             {
                 HTTPListen[i].Connection.Shutdown(SocketShutdown.Both);
@@ -499,10 +500,10 @@ public class phalexawemo : IPHAlexaWemo
         int from_port;
 
         EndPoint tempRemoteEP =(EndPoint)new IPEndPoint(IPAddress.Any,0);
+        StateObject request = (StateObject)ar.AsyncState;
+        Socket sock = request.workSocket;
         try
         {
-            StateObject request = (StateObject)ar.AsyncState;
-            Socket sock = request.workSocket;
             int bytesRead = sock.EndReceiveFrom(ar, ref tempRemoteEP);
 
             if (bytesRead > 0)
@@ -554,6 +555,9 @@ public class phalexawemo : IPHAlexaWemo
         }
         catch (Exception e)
         {
+            // One failed receive does not end discovery: listen again, unless PHPI_Close closed the socket
+            try { sock.BeginReceiveFrom(request.buffer, 0, 1024, SocketFlags.None, ref tempRemoteEP, new AsyncCallback(ReceiveMCast) , request); }
+            catch (Exception) { }
             if ((iDebug & 0x2) == 0) return;
             string f = "ph_pitrigger('" + sPHID + "',256,4,0,0,0,'Error in receiving UPNP Multicast','" + f_fixquotes(e.ToString()) + "')";
             ph_formula(ref f, 1003);
@@ -628,9 +632,9 @@ public class phalexawemo : IPHAlexaWemo
 
     internal void HTTPAccept(IAsyncResult ar)
     {
+        HTTPSocket server=(HTTPSocket)ar.AsyncState;
         try
         {
-            HTTPSocket server=(HTTPSocket)ar.AsyncState;
             Socket handler = server.Connection;
             int iSocknum = server.iSocknum;
             Socket new_handler = handler.EndAccept(ar);
@@ -653,6 +657,9 @@ public class phalexawemo : IPHAlexaWemo
         }
         catch (Exception e)
         {
+            // One failed connection does not stop the device's server: accept again, unless PHPI_Close closed it
+            try { server.Connection.BeginAccept(new AsyncCallback(HTTPAccept), server); }
+            catch (Exception) { }
             if ((iDebug & 0x2) == 0) return;
             string f = "ph_pitrigger('" + sPHID + "',256,7,0,0,0,'Error in HTTP Accept routine','" + f_fixquotes(e.ToString()) + "')";
             ph_formula(ref f, 1003);
@@ -664,11 +671,12 @@ public class phalexawemo : IPHAlexaWemo
     internal void HTTPRead(IAsyncResult ar)
     {
         string content = string.Empty;
+        Socket handler = null;
 
         try
         {
             StateObject request=(StateObject)ar.AsyncState;
-            Socket handler = request.workSocket;
+            handler = request.workSocket;
             int iSocknum = request.iSocknum;
             IPEndPoint tempRemoteEP = (IPEndPoint)handler.RemoteEndPoint;
 
@@ -717,9 +725,11 @@ public class phalexawemo : IPHAlexaWemo
                     handler.BeginReceive(request.buffer, 0, 1024, SocketFlags.None, new AsyncCallback(HTTPRead), request);
                 }
             }
+            else handler.Close();   // closed by the client before a whole request came
         }
         catch (Exception e)
         {
+            if (handler != null) handler.Close();
             if ((iDebug & 0x2) == 0) return;
             string f = "ph_pitrigger('" + sPHID + "',256,8,0,0,0,'Error in HTTP Read routine','" + f_fixquotes(e.ToString()) + "')";
             ph_formula(ref f, 1003);
@@ -827,7 +837,7 @@ public class phalexawemo : IPHAlexaWemo
                     // Handle the PiTrigger if requested first
                     if ( (iDeviceActionOffTypes[socknum] & 0x01) > 0)
                     {
-                        sPiTrigger = "ph_pitrigger('" + sPHID + "'," + (socknum + 1).ToString() + ",2," + (socknum + 1) + ",2,0,'" + sDeviceNames[socknum] + "','" + f_fixquotes(data) + "')";
+                        sPiTrigger = "ph_pitrigger('" + sPHID + "'," + (socknum + 1).ToString() + ",2," + (socknum + 1) + ",2,0,'" + f_fixquotes(sDeviceNames[socknum]) + "','" + f_fixquotes(data) + "')";
                     }
                     switch (iDeviceActionOffTypes[socknum] - (iDeviceActionOffTypes[socknum] & 0x01))
                     {
@@ -851,7 +861,7 @@ public class phalexawemo : IPHAlexaWemo
                     // Handle the PiTrigger if requested first
                     if ( (iDeviceActionOnTypes[socknum] & 0x01) > 0)
                     {
-                        sPiTrigger = "ph_pitrigger('" + sPHID + "'," + (socknum + 1).ToString() + ",1," + (socknum + 1) + ",1,1,'" + sDeviceNames[socknum] + "','" + f_fixquotes(data) + "')";
+                        sPiTrigger = "ph_pitrigger('" + sPHID + "'," + (socknum + 1).ToString() + ",1," + (socknum + 1) + ",1,1,'" + f_fixquotes(sDeviceNames[socknum]) + "','" + f_fixquotes(data) + "')";
                     }
                     switch (iDeviceActionOnTypes[socknum] - (iDeviceActionOnTypes[socknum] & 0x01))
                     {
@@ -903,7 +913,7 @@ public class phalexawemo : IPHAlexaWemo
                 int iStatus = 0;
                 if ( (iDeviceActionStatusTypes[socknum] & 0x01) > 0)
                 {
-                    sPiTrigger = "ph_zero(ph_pitrigger('" + sPHID + "'," + (socknum + 1).ToString() + ",3," + (socknum + 1) + ",3,0,'" + sDeviceNames[socknum] + "','" + f_fixquotes(data) + "'))";
+                    sPiTrigger = "ph_zero(ph_pitrigger('" + sPHID + "'," + (socknum + 1).ToString() + ",3," + (socknum + 1) + ",3,0,'" + f_fixquotes(sDeviceNames[socknum]) + "','" + f_fixquotes(data) + "'))";
                 }
                 switch (iDeviceActionStatusTypes[socknum] - (iDeviceActionStatusTypes[socknum] & 0x01))
                 {
@@ -912,6 +922,7 @@ public class phalexawemo : IPHAlexaWemo
                         // if it's not specified, then try to use the On or Off Action device control format
                         if (sDeviceStatusActions[socknum] == string.Empty)
                         {
+                            sCheckStatus = string.Empty;
                             if (iDeviceActionOnTypes[socknum] == 0x02 || iDeviceActionOnTypes[socknum] == 0x03)
                             {
                                 sCheckStatus = sDeviceOnActions[socknum];
@@ -1030,6 +1041,7 @@ public class phalexawemo : IPHAlexaWemo
         }
         catch (Exception e)
         {
+            handler.Close();   // a request that cannot be answered gets no answer, and its connection is closed
             if ((iDebug & 0x2) == 0) return;
             string f = "ph_pitrigger('" + sPHID + "',256,9,0,0,0,'Error in HTTP Send routine','" + f_fixquotes(e.ToString()) + "')";
             ph_formula(ref f, 1003);
@@ -1066,7 +1078,11 @@ public class phalexawemo : IPHAlexaWemo
         }
         finally
         {
-            handler.Shutdown(SocketShutdown.Both);
+            try
+            {
+                handler.Shutdown(SocketShutdown.Both);
+            }
+            catch (SocketException) { }   // a connection the peer has reset cannot be shut down
             handler.Close();
         }
 

@@ -33,7 +33,7 @@ namespace PH_AlexaWemo.Tests
                 "\nactionstatus=X10+A1+\nactionstatustype=2" +
                 "\n[device_2]\nname=Living Room\nIP=127.0.0.1\ndevicetype=1" +
                 "\nactionon=LIVING ON\nactionontype=4\nactionoff=ph_setglobal_s('L','OFF')\nactionofftype=8" +
-                "\n[device_3]\nname=Fan\nIP=127.0.0.1\nactionon=FAN\nactionontype=7\n";
+                "\n[device_3]\nname=Bob's Fan\nIP=127.0.0.1\nactionon=FAN\nactionontype=7\n";
         }
 
         // One HTTP exchange; the plug-in closes the connection after its answer.
@@ -89,7 +89,7 @@ namespace PH_AlexaWemo.Tests
                 ph.WaitFor("PowerHome 1003: ph_pitrigger('ALEXAWEMO',255,1,0,0,0,'Successfully created HTTP server on 127.0.0.1:" + Port2 + " for device 2','')");
                 ph.WaitFor("'Successfully created UPNP Multicast listener socket on 0.0.0.0:1900'");
                 int answer = ph.Command("0,0,0,,");
-                ph.WaitFor("*Device 3*\nDevice Name: Fan\nDevice IP: 127.0.0.1\nDevice Port: " + Port3 + "\nDevice Type: Socket");
+                ph.WaitFor("*Device 3*\nDevice Name: Bob's Fan\nDevice IP: 127.0.0.1\nDevice Port: " + Port3 + "\nDevice Type: Socket");
                 ph.WaitFor("*Device 1*\nDevice Name: Kitchen Light\nDevice IP: 127.0.0.1\nDevice Port: " + Port1);
                 answer = ph.Command("0,2,0,,");
                 ph.WaitFor("Device Type: Dimmer\nDevice UUID: ", answer);
@@ -112,11 +112,14 @@ namespace PH_AlexaWemo.Tests
             taken.Start();
             try
             {
-                using (PowerHomeRun ph = new PowerHomeRun("PHAlexaWemo.Example.exe", Ini(0)))
+                PowerHomeRun ph = new PowerHomeRun("PHAlexaWemo.Example.exe", Ini(0));
+                using (ph)
                 {
                     ph.WaitFor("PHPI_InitData: 1");
                     Assert.DoesNotContain("PowerHome 1003", ph.Output);
                 }
+                // Close passes over the devices InitData did not reach.
+                Assert.Contains("PHPI_Close: 0\n", ph.Output);
             }
             finally { taken.Stop(); }
             using (PowerHomeRun ph = new PowerHomeRun("PHAlexaWemo.Example.exe", Ini(2, "", "not-an-address")))
@@ -157,6 +160,13 @@ namespace PH_AlexaWemo.Tests
         {
             using (PowerHomeRun ph = new PowerHomeRun("PHAlexaWemo.Example.exe", Ini(0)))
             {
+                // Clients that reset their connection at once do not stop the device's server.
+                for (int i = 0; i < 3; i++)
+                {
+                    TcpClient reset = new TcpClient("127.0.0.1", Port2);
+                    reset.LingerState = new LingerOption(true, 0);
+                    reset.Close();
+                }
                 string setup = Http(Port2, "GET /setup.xml HTTP/1.1\r\nHost: x\r\n\r\n");
                 Assert.StartsWith("HTTP/1.1 200 OK\r\n", setup);
                 Assert.Contains("<deviceType>urn:Belkin:device:dimmer:1</deviceType>\r\n<friendlyName>Living Room</friendlyName>", setup);
@@ -183,7 +193,8 @@ namespace PH_AlexaWemo.Tests
                 Soap(Port2, "SetBinaryState", 0);
                 ph.WaitFor("PowerHome 1001: ph_zero(ph_formula('ph_setglobal_s(~h7E~h27L~h7E~h27,~h7E~h27OFF~h7E~h27)'))\n");
                 Soap(Port3, "SetBinaryState", 1);
-                ph.WaitFor("PowerHome 1001: ph_formulabtn('FAN') + ph_pitrigger('ALEXAWEMO',3,1,3,1,1,'Fan',");
+                // A quote in the device name is escaped in the formula.
+                ph.WaitFor("PowerHome 1001: ph_formulabtn('FAN') + ph_pitrigger('ALEXAWEMO',3,1,3,1,1,'Bob~h7E~h27s Fan',");
 
                 // The state just set is answered as it is; after 3 s PowerHome is asked.
                 Assert.Contains("<BinaryState>0</BinaryState>", Soap(Port1, "GetBinaryState", 1));
