@@ -803,7 +803,8 @@ Partial Public Class SerialPort
         Try
             ' Each call creates a new port with default settings and attaches the four handlers to
             ' it. Settings made on an earlier port are not carried over, so set them again after
-            ' Init.
+            ' Init. An earlier port is closed and released first.
+            If COMPort IsNot Nothing Then COMPort.Dispose()
             COMPort = New IO.Ports.SerialPort
             AddHandler COMPort.DataReceived, AddressOf DataReceivedHandler
             AddHandler COMPort.ErrorReceived, AddressOf ErrorReceivedHandler

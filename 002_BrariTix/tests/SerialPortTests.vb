@@ -223,6 +223,11 @@ Public Class SerialPortTests
     <Fact>
     Public Sub ClosePort_UnLoad_AndMissingPort()
         Using line As New Line()
+            ' Init again releases the port that is open: no handle of it stays with this process.
+            Dim openHandles As Integer = Directory.GetFileSystemEntries("/proc/self/fd").Length
+            line.Open()
+            Assert.Equal(0, line.Control.Init())
+            Assert.Equal(openHandles, Directory.GetFileSystemEntries("/proc/self/fd").Length)
             line.Open()
             Dim c As SerialPort = line.Control
             Assert.Equal(0, c.ClosePort())
