@@ -200,9 +200,9 @@ namespace PH_MqttPi
 
             //Subscribe to the topics
             iStat = SubscribeTopics(0);
-            // iStatus turns running only after the connection and the subscribe both succeed, so a
-            // failed subscribe leaves the client connected while the status reads stopped.
-            if (iStat == 0) { iStatus = 1; }
+            // iStatus turns running only after the connection and the subscribe both succeed; a
+            // failed subscribe disconnects again, so the client is not left connected while stopped.
+            if (iStat == 0) { iStatus = 1; } else { mqclient.Disconnect(); }
 
             return (Int16)iStat;
         }
@@ -215,8 +215,8 @@ namespace PH_MqttPi
         {
             int i;
 
-            // When stopped, nothing is unsubscribed or disconnected; this also covers a failed
-            // enable that left the client connected.
+            // When stopped, nothing is unsubscribed or disconnected; a failed enable has already
+            // disconnected.
             if (iStatus == 0) { return 0; }
 
             //Unsubscribe to the topics
@@ -374,9 +374,9 @@ namespace PH_MqttPi
                     // "x/#" becomes "home/x/#" and "$sys/x" becomes "sys/x".
                     sTopic = (string.IsNullOrWhiteSpace(sEntry) ? string.Empty : (sEntry.Substring(0, 1) == "$") ? sEntry.Substring(1) : sSubPrefix + sEntry);
                     // A filter that fails the wildcard check gets a leading $ as a marker, so the
-                    // check just below can reject it; a $ left from the prefix step means the
-                    // filter is bad too.
-                    sTopic = (sTopic.Substring(0, 1) != "$" && RegExSnap(@"^(\$)?(#|\+|(\+/)?(((?<!\+)[^/#\+])*(/)*((?<=/)\+)?)*(/#|(?<=/)#)?)$", "true", sTopic, 1, 1, 0, ref iMatchStart, ref iMatchLength) == "true" ? sTopic : "$" + sTopic);
+                    // check just below can reject it; a $ left from the prefix step, or no filter
+                    // at all, means the filter is bad too.
+                    sTopic = (sTopic != string.Empty && sTopic.Substring(0, 1) != "$" && RegExSnap(@"^(\$)?(#|\+|(\+/)?(((?<!\+)[^/#\+])*(/)*((?<=/)\+)?)*(/#|(?<=/)#)?)$", "true", sTopic, 1, 1, 0, ref iMatchStart, ref iMatchLength) == "true" ? sTopic : "$" + sTopic);
 
                     //QOS
                     sEntry = ((PHConstants.GetPrivateProfileString("subscribe_" + (i + 1).ToString(), "QOS", sDefault, sTemp, MAX_BUFFER, sINIPath)) == 0) ? string.Empty : sTemp.ToString();
@@ -402,8 +402,9 @@ namespace PH_MqttPi
                                 + "')";
                             ph_formula(ref sReply, 1003);
                         }
-                        // Loading stops at the first bad filter, and the filters before it stay in
-                        // the lists, so the lists can hold fewer entries than iSubCnt.
+                        // Loading stops at the first bad filter; the filters before it stay in the
+                        // lists, and iSubCnt counts just those.
+                        iSubCnt = i;
                         return 2;
                     }
 
@@ -716,10 +717,10 @@ namespace PH_MqttPi
                 //NEWSUB Command - Used to create a new subscription
                 //Send NEWSUB Topic,Action,ActionType,QOS
                 case 4:
-                    // The same prefix and $ rules as in the INI loading apply. An empty topic
-                    // throws at Substring here, and that exception is not caught.
+                    // The same prefix and $ rules as in the INI loading apply; an empty topic is a
+                    // bad filter.
                     sData1 = (string.IsNullOrWhiteSpace(sData1) ? string.Empty : (sData1.Substring(0, 1) == "$") ? sData1.Substring(1) : sSubPrefix + sData1);
-                    sData1 = (sData1.Substring(0, 1) != "$" && RegExSnap(@"^(\$)?(#|\+|(\+/)?(((?<!\+)[^/#\+])*(/)*((?<=/)\+)?)*(/#|(?<=/)#)?)$", "true", sData1, 1, 1, 0, ref iMatchStart, ref iMatchLength) == "true" ? sData1 : "$" + sData1);
+                    sData1 = (sData1 != string.Empty && sData1.Substring(0, 1) != "$" && RegExSnap(@"^(\$)?(#|\+|(\+/)?(((?<!\+)[^/#\+])*(/)*((?<=/)\+)?)*(/#|(?<=/)#)?)$", "true", sData1, 1, 1, 0, ref iMatchStart, ref iMatchLength) == "true" ? sData1 : "$" + sData1);
 
                     // lData1 carries the QoS for NEWSUB and is clamped to 0..2; the new filter is
                     // stored but not subscribed, so SUBSCRIBE 4,x has to follow.
@@ -740,7 +741,7 @@ namespace PH_MqttPi
                     if (lData1 < 1 || lData1 > iSubCnt) { return "*ERROR - Topic number to change is out of range"; }
 
                     sData1 = (string.IsNullOrWhiteSpace(sData1) ? string.Empty : (sData1.Substring(0, 1) == "$") ? sData1.Substring(1) : sSubPrefix + sData1);
-                    sData1 = (sData1.Substring(0, 1) != "$" && RegExSnap(@"^(\$)?(#|\+|(\+/)?(((?<!\+)[^/#\+])*(/)*((?<=/)\+)?)*(/#|(?<=/)#)?)$", "true", sData1, 1, 1, 0, ref iMatchStart, ref iMatchLength) == "true" ? sData1 : "$" + sData1);
+                    sData1 = (sData1 != string.Empty && sData1.Substring(0, 1) != "$" && RegExSnap(@"^(\$)?(#|\+|(\+/)?(((?<!\+)[^/#\+])*(/)*((?<=/)\+)?)*(/#|(?<=/)#)?)$", "true", sData1, 1, 1, 0, ref iMatchStart, ref iMatchLength) == "true" ? sData1 : "$" + sData1);
                     if (sData1.Substring(0, 1) == "$") { return "*ERROR - Bad Topic Filter"; }
 
                     lsTopics[lData1 - 1] = sData1;

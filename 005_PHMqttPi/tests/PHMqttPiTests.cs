@@ -228,6 +228,12 @@ namespace PH_MqttPi.Tests
                 {
                     ph.WaitFor("PHPI_Enable: 5\nPHPI_Status: 0\n");
                 }
+                // Nothing to subscribe: Enable fails and does not stay connected.
+                using (PowerHomeRun ph = Run(Ini(broker.Port, 0).Replace("subscribecount=5", "subscribecount=0")))
+                {
+                    ph.WaitFor("PHPI_Enable: 1001\nPHPI_Status: 0\n");
+                    Assert.Equal("0", ph.Ask("10,0,0,,"));
+                }
                 using (PowerHomeRun ph = Run(Ini(broker.Port, 2, "secret", "a/#/b")))
                 {
                     ph.WaitFor("PHPI_InitData: 2\n");
