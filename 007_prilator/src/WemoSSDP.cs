@@ -80,7 +80,10 @@ namespace prilator
             Int64 ilongtimeout = 50000000;  //5s
             while (!bShutdown)
             {
-                SendSSDP();
+                // A search that fails (no network, no multicast) does not end the thread; the next
+                // one comes at the usual time.
+                try { SendSSDP(); }
+                catch (Exception) { }
                 if (iSSDPfreq < 5) { iSSDPfreq++; }
                 else {
                     ilongtimeout = 600000000;  //60 s
@@ -112,31 +115,37 @@ namespace prilator
             Int64 itime = 0;
 
             Socket s = new Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp);
-            s.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, true);
-            // Binding to port 0 lets the system pick a free local port. Replies come back to this
-            // port as unicast.
-            s.Bind(iep1);
-            s.SetSocketOption(SocketOptionLevel.IP, SocketOptionName.AddMembership, new MulticastOption(iep2.Address, IPAddress.Any));
-            s.SetSocketOption(SocketOptionLevel.IP, SocketOptionName.MulticastTimeToLive, 10);
-            s.SetSocketOption(SocketOptionLevel.IP, SocketOptionName.MulticastLoopback, true);
-
-            s.SendTo(Encoding.UTF8.GetBytes(toSend), SocketFlags.None, iep2);
-            itime = System.DateTime.UtcNow.Ticks;
-            // Collects replies for 30,000,000 ticks (3 s), which matches the MX: 3 response window
-            // in the request. This loop polls without sleeping, so it keeps a core busy for that
-            // time.
-            while (Math.Abs(System.DateTime.UtcNow.Ticks - itime) < 30000000 && !bShutdown)
+            try
             {
-                if (s.Available > 0)
+                s.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, true);
+                // Binding to port 0 lets the system pick a free local port. Replies come back to this
+                // port as unicast.
+                s.Bind(iep1);
+                s.SetSocketOption(SocketOptionLevel.IP, SocketOptionName.AddMembership, new MulticastOption(iep2.Address, IPAddress.Any));
+                s.SetSocketOption(SocketOptionLevel.IP, SocketOptionName.MulticastTimeToLive, 10);
+                s.SetSocketOption(SocketOptionLevel.IP, SocketOptionName.MulticastLoopback, true);
+
+                s.SendTo(Encoding.UTF8.GetBytes(toSend), SocketFlags.None, iep2);
+                itime = System.DateTime.UtcNow.Ticks;
+                // Collects replies for 30,000,000 ticks (3 s), which matches the MX: 3 response window
+                // in the request. This loop polls without sleeping, so it keeps a core busy for that
+                // time.
+                while (Math.Abs(System.DateTime.UtcNow.Ticks - itime) < 30000000 && !bShutdown)
                 {
-                    ilength = s.Receive(receivedone, SocketFlags.None);
-                    if (ilength > 0)
+                    if (s.Available > 0)
                     {
-                        sreceived.Append(Encoding.UTF8.GetString(receivedone, 0, ilength));
+                        ilength = s.Receive(receivedone, SocketFlags.None);
+                        if (ilength > 0)
+                        {
+                            sreceived.Append(Encoding.UTF8.GetString(receivedone, 0, ilength));
+                        }
                     }
                 }
             }
-            s.Close();
+            finally
+            {
+                s.Close();
+            }
             s = null;
 
             ProcessSSDPdata(sreceived.ToString());

@@ -1,4 +1,6 @@
 using System;
+using System.Diagnostics;
+using System.IO;
 using System.Threading;
 using Xunit;
 
@@ -36,6 +38,24 @@ namespace prilator.Tests
             {
                 ssdp.StopSSDP();
                 wemo.Stop();
+            }
+        }
+
+        [Fact]
+        public void NoNetwork_TheSearchFailsWithoutEndingTheProgram()
+        {
+            // The example in a network namespace of its own, where not even loopback is up.
+            ProcessStartInfo psi = new ProcessStartInfo("unshare", "-n mono " + Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "prilator.Example.exe"))
+            {
+                UseShellExecute = false,
+                RedirectStandardOutput = true
+            };
+            using (Process example = Process.Start(psi))
+            {
+                string output = example.StandardOutput.ReadToEnd();
+                example.WaitForExit();
+                Assert.Equal(0, example.ExitCode);
+                Assert.Contains("GetWemoPort(127.0.0.1): 0", output);
             }
         }
 
