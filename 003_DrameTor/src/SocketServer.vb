@@ -467,6 +467,8 @@ Partial Public Class SocketServer : Inherits UserControl
 
         Catch ex As Exception
             RaiseEvent OnError(i, 3, ex.HResult, ex.Message)
+            ' A connection that fails right after the accept (the peer reset it) gives its slot back.
+            If i >= 0 And i < iMaxClients AndAlso Clients(i) IsNot Nothing Then DisconnectClient(i, False)
         Finally
             allDone.Set()
         End Try

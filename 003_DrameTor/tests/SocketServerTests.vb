@@ -153,6 +153,11 @@ Public Class SocketServerTests
     <Fact>
     Public Sub NoFreeSlot_RaisesError()
         Using host As New Host(1, 60, 1)
+            ' A client that resets its connection at once does not keep the slot.
+            Dim reset As TcpClient = host.Connect()
+            reset.LingerState = New LingerOption(True, 0)
+            reset.Close()
+            Thread.Sleep(300)
             Using first As TcpClient = host.Connect(), second As TcpClient = host.Connect()
                 Assert.True(host.WaitFor("accept 0 127.0.0.1"))
                 Assert.True(host.WaitFor("error -1 2"))
