@@ -767,7 +767,7 @@ public class phalexawemo : IPHAlexaWemo
 
                 if ( (iDebug & 0x1) > 0 )
                 {
-                    string f = "ph_pitrigger('" + sPHID + "',255,9,0,0,0,'Sent HTTP response to " + tempRemoteEP.Address.ToString() + ":" + tempRemoteEP.Port.ToString() +  " for Setup.XML request for device " + (socknum+1).ToString() + "\r\nRequest: "  + f_fixquotes(data) + "','" + Encoding.ASCII.GetString(byData) + "')";
+                    string f = "ph_pitrigger('" + sPHID + "',255,9,0,0,0,'Sent HTTP response to " + tempRemoteEP.Address.ToString() + ":" + tempRemoteEP.Port.ToString() +  " for Setup.XML request for device " + (socknum+1).ToString() + "\r\nRequest: "  + f_fixquotes(data) + "','" + f_fixquotes(Encoding.ASCII.GetString(byData)) + "')";
                     ph_formula(ref f, 1003);
                 }
 

@@ -96,6 +96,9 @@ namespace PH_AlexaWemo.Tests
                 ph.WaitFor("Device On Action Type: 4\nDevice Off Action Type: 8\nDevice Status Action Type: 0\nDevice On Action: LIVING ON\nDevice Off Action: ph_setglobal_s('L','OFF')");
                 Assert.Equal("Invalid Device number requested. Valid Device Numbers are from 1 to 3", ph.Ask("0,4,0,,"));
                 Assert.Equal("Not Supported", ph.Ask("5,0,0,,"));
+                // The debug trigger for an answered setup.xml escapes the quote in the name.
+                Http(Port3, "GET /setup.xml HTTP/1.1\r\n\r\n");
+                ph.WaitFor("<friendlyName>Bob~h7E~h27s Fan</friendlyName>");
                 output = ph.Output;
             }
             Assert.Equal(2, output.Split(new[] { "*Device 2*" }, StringSplitOptions.None).Length - 1);
