@@ -345,8 +345,7 @@ Public Class Mqtt
             Try
                 ' The settings properties below are read-only views of client.Settings and return
                 ' -1 when there is no client.
-                Dim my_settings As MqttSettings = client.Settings
-                Return my_settings.AttemptsOnRetry
+                Return client.Settings.AttemptsOnRetry
             Catch ex As Exception
                 GetSetErrorHandler()
                 Return -1
@@ -362,8 +361,7 @@ Public Class Mqtt
     Public ReadOnly Property DelayOnRetry() As Integer
         Get
             Try
-                Dim my_settings As MqttSettings = client.Settings
-                Return my_settings.DelayOnRetry
+                Return client.Settings.DelayOnRetry
             Catch ex As Exception
                 GetSetErrorHandler()
                 Return -1
@@ -379,8 +377,7 @@ Public Class Mqtt
     Public ReadOnly Property InFlightQueueSize() As Integer
         Get
             Try
-                Dim my_settings As MqttSettings = client.Settings
-                Return my_settings.InflightQueueSize
+                Return client.Settings.InflightQueueSize
             Catch ex As Exception
                 GetSetErrorHandler()
                 Return -1
@@ -396,8 +393,7 @@ Public Class Mqtt
     Public ReadOnly Property Port() As Integer
         Get
             Try
-                Dim my_settings As MqttSettings = client.Settings
-                Return my_settings.Port
+                Return client.Settings.Port
             Catch ex As Exception
                 GetSetErrorHandler()
                 Return -1
@@ -413,8 +409,7 @@ Public Class Mqtt
     Public ReadOnly Property SslPort() As Integer
         Get
             Try
-                Dim my_settings As MqttSettings = client.Settings
-                Return my_settings.SslPort
+                Return client.Settings.SslPort
             Catch ex As Exception
                 GetSetErrorHandler()
                 Return -1
@@ -430,8 +425,7 @@ Public Class Mqtt
     Public ReadOnly Property TimeoutOnConnection() As Integer
         Get
             Try
-                Dim my_settings As MqttSettings = client.Settings
-                Return my_settings.TimeoutOnConnection
+                Return client.Settings.TimeoutOnConnection
             Catch ex As Exception
                 GetSetErrorHandler()
                 Return -1
@@ -448,8 +442,7 @@ Public Class Mqtt
     Public ReadOnly Property TimeoutOnReceiving() As Integer
         Get
             Try
-                Dim my_settings As MqttSettings = client.Settings
-                Return my_settings.TimeoutOnReceiving
+                Return client.Settings.TimeoutOnReceiving
             Catch ex As Exception
                 GetSetErrorHandler()
                 Return -1
@@ -547,7 +540,7 @@ Public Class Mqtt
 
         Try
 
-            RaiseEvent MqttMsgPublished(CType(e.MessageId, Int32), CType(e.IsPublished, Boolean))
+            RaiseEvent MqttMsgPublished(e.MessageId, e.IsPublished)
 
         Catch ex As Exception
         End Try
@@ -564,7 +557,7 @@ Public Class Mqtt
 
             ' The payload is decoded as UTF-8; bytes that are not valid UTF-8 become replacement
             ' characters.
-            RaiseEvent MqttMsgPublishReceived(CType(e.Topic, String), CType(System.Text.Encoding.UTF8.GetString(e.Message), String), CType(e.QosLevel, Int16), CType(e.DupFlag, Boolean), CType(e.Retain, Boolean))
+            RaiseEvent MqttMsgPublishReceived(e.Topic, System.Text.Encoding.UTF8.GetString(e.Message), e.QosLevel, e.DupFlag, e.Retain)
 
         Catch ex As Exception
         End Try
@@ -577,27 +570,27 @@ Public Class Mqtt
     ''' <remarks></remarks>
     Private Sub client_MqttMsgSubscribed(ByVal sender As Object, ByVal e As MqttMsgSubscribedEventArgs)
 
-        Dim mystr As New String("")
+        Dim mystr As String = ""
         Dim i As Integer
-        Dim z As Integer
-        ' An empty GrantedQoSLevels gives z = -1, so the loop is skipped and the Substring below
-        ' gets a length of -1 and throws. The Catch swallows that, so no MqttMsgSubscribed event
-        ' is raised for that confirmation.
-        z = e.GrantedQoSLevels.GetUpperBound(0)
+        Dim upper As Integer
+        ' An empty GrantedQoSLevels gives upper = -1, so the loop is skipped and the Substring
+        ' below gets a length of -1 and throws. The Catch swallows that, so no MqttMsgSubscribed
+        ' event is raised for that confirmation.
+        upper = e.GrantedQoSLevels.GetUpperBound(0)
 
 
         Try
 
             ' Each granted level is appended followed by a comma.
-            For i = 0 To z
+            For i = 0 To upper
                 mystr = mystr & e.GrantedQoSLevels(i).ToString & ","
             Next i
             ' Drops the trailing comma. For granted levels {1, 0} the string goes from "1,0," to
-            ' "1,0", and gqlsize is z + 1 = 2.
+            ' "1,0", and gqlsize is upper + 1 = 2.
             mystr = mystr.Substring(0, Len(mystr) - 1)
 
             ' gqlsize is the number of levels in the joined string.
-            RaiseEvent MqttMsgSubscribed(CType(e.MessageId, Int32), CType(mystr, String), CType(z + 1, Int32))
+            RaiseEvent MqttMsgSubscribed(e.MessageId, mystr, upper + 1)
 
         Catch ex As Exception
         End Try
@@ -612,7 +605,7 @@ Public Class Mqtt
 
         Try
 
-            RaiseEvent MqttMsgUnsubscribed(CType(e.MessageId, Int32))
+            RaiseEvent MqttMsgUnsubscribed(e.MessageId)
 
         Catch ex As Exception
 
@@ -752,21 +745,21 @@ Public Class Mqtt
 
     Public Function Subscribe(ByVal topics() As String, ByVal qoslvls() As Short) As Integer
 
-        Dim topi As Integer
-        Dim top As Integer
-        top = qoslvls.GetUpperBound(0)
+        Dim i As Integer
+        Dim upper As Integer
+        upper = qoslvls.GetUpperBound(0)
         Dim qos() As Byte
 
         Try
             ' qos is sized from qoslvls, not topics, so the caller must pass one level per topic
             ' in the same order.
-            ReDim qos(top)
+            ReDim qos(upper)
 
-            For topi = 0 To top
+            For i = 0 To upper
                 ' A level outside 0 to 255 makes Convert.ToByte throw, and the whole call returns
                 ' -1.
-                qos(topi) = Convert.ToByte(qoslvls(topi))
-            Next topi
+                qos(i) = Convert.ToByte(qoslvls(i))
+            Next i
 
             'Wrap your own code here and return a valid error code if something fails
             Return client.Subscribe(topics, qos)
