@@ -920,7 +920,7 @@ Partial Public Class SerialPort
         Try
             ' Read can return fewer bytes than count. The buffer must already hold at least offset
             ' + count elements; otherwise the call fails and -1 is returned.
-            Return (COMPort.Read(buffer, offset, count))
+            Return COMPort.Read(buffer, offset, count)
         Catch ex As Exception
             Return -1
         End Try
@@ -936,7 +936,7 @@ Partial Public Class SerialPort
         Try
             ' As with ReadByteArray, the returned count can be smaller than count, and the array
             ' must already be large enough.
-            Return (COMPort.Read(buffer, offset, count))
+            Return COMPort.Read(buffer, offset, count)
         Catch ex As Exception
             Return -1
         End Try
