@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.ComponentModel
-Imports Microsoft.VisualBasic.ComClassAttribute
 Imports System.Net.Sockets
 Imports System.Threading
 Imports System.Net
@@ -31,11 +30,11 @@ Partial Public Class SocketServer : Inherits UserControl
     Public Shadows Event Click()
     Public Event DblClick()
 
-    Private Sub InteropUserControl_Click(sender As System.Object, e As System.EventArgs) Handles MyBase.Click
+    Private Sub SocketServer_Click(sender As System.Object, e As System.EventArgs) Handles MyBase.Click
         RaiseEvent Click()
     End Sub
 
-    Private Sub InteropUserControl_DoubleClick(sender As System.Object, e As System.EventArgs) Handles Me.DoubleClick
+    Private Sub SocketServer_DoubleClick(sender As System.Object, e As System.EventArgs) Handles Me.DoubleClick
         RaiseEvent DblClick()
     End Sub
 
@@ -153,19 +152,15 @@ Partial Public Class SocketServer : Inherits UserControl
             Case WM_SETFOCUS
                 ' Raise the Enter event
                 OnEnter(New EventArgs())
-                Exit Select
 
             Case WM_PARENTNOTIFY
                 ' A mouse button was pressed on a child control: raise the Enter event
                 ' if this control does not hold the focus yet.
                 If m.WParam.ToInt32() = WM_LBUTTONDOWN OrElse m.WParam.ToInt32() = WM_RBUTTONDOWN Then
-                    Dim bFocus As Boolean = ContainsFocus
-
-                    If (Not bFocus) Then
+                    If Not ContainsFocus Then
                         OnEnter(New EventArgs())
                     End If
                 End If
-                Exit Select
 
             ' The host destroyed the window, so the control is disposed here too.
             Case WM_DESTROY
@@ -173,13 +168,12 @@ Partial Public Class SocketServer : Inherits UserControl
                 If Not IsDisposed AndAlso Not Disposing Then
                     Dispose()
                 End If
-                Exit Select
         End Select
 
         MyBase.WndProc(m)
     End Sub
 
-    Private Sub InteropUserControl_ControlAdded(sender As System.Object, e As System.Windows.Forms.ControlEventArgs) Handles Me.ControlAdded
+    Private Sub SocketServer_ControlAdded(sender As System.Object, e As System.Windows.Forms.ControlEventArgs) Handles Me.ControlAdded
         ActiveXControlHelpers.WireUpHandlers(e.Control, AddressOf ValidationHandler)
     End Sub
 
@@ -325,7 +319,7 @@ Partial Public Class SocketServer : Inherits UserControl
         Try
             With Clients(iIndex)
                 If .iSocknum >= 0 Then
-                    .s.BeginReceive(.buffer, 0, 1024, SocketFlags.None, AddressOf WebSocketRead, Clients(iIndex))
+                    .s.BeginReceive(.buffer, 0, WebSocket.BufferSize, SocketFlags.None, AddressOf WebSocketRead, Clients(iIndex))
                     Return 0
                 End If
             End With
@@ -380,9 +374,9 @@ Partial Public Class SocketServer : Inherits UserControl
                     With Clients(iClient)
                         If .iSocknum >= 0 Then
                             ' Ticks are 100 ns, so one second is 10,000,000 ticks. For example, a
-                            ' timeout of 30 allows 300,000,000 ticks since lTickCount. The Long
-                            ' literal keeps the product from overflowing Integer.
-                            If Math.Abs(now - .lTickCount) > (iServerTimeOut * 10000000L) Then
+                            ' timeout of 30 allows 300,000,000 ticks since lTickCount. TicksPerSecond
+                            ' is a Long, which keeps the product from overflowing Integer.
+                            If Math.Abs(now - .lTickCount) > (iServerTimeOut * TimeSpan.TicksPerSecond) Then
                                 DisconnectClient(iClient, True)
                             End If
                         End If
@@ -463,7 +457,7 @@ Partial Public Class SocketServer : Inherits UserControl
             RaiseEvent OnAccept(i, Clients(i).remoteendpoint.Address.ToString)
             ' Receiving starts only after OnAccept, so the host knows the index before the first
             ' OnRead.
-            Clients(i).s.BeginReceive(Clients(i).buffer, 0, 1024, SocketFlags.None, AddressOf WebSocketRead, Clients(i))
+            Clients(i).s.BeginReceive(Clients(i).buffer, 0, WebSocket.BufferSize, SocketFlags.None, AddressOf WebSocketRead, Clients(i))
 
         Catch ex As Exception
             RaiseEvent OnError(i, 3, ex.HResult, ex.Message)
