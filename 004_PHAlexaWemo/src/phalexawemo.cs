@@ -192,7 +192,7 @@ public class phalexawemo : IPHAlexaWemo
             {
                 sTemp2 = string.Empty;
             }
-            sDeviceNames[i] = string.IsNullOrWhiteSpace(sTemp2) ? "Blank Device " + (i).ToString() : sTemp2; 
+            sDeviceNames[i] = string.IsNullOrWhiteSpace(sTemp2) ? "Blank Device " + i.ToString() : sTemp2; 
 
             if(PHConstants.GetPrivateProfileString("device_" + (i+1).ToString(), "IP", sTemp, returnstr, bufsize, sINIPath)!=0) 
             {
@@ -336,8 +336,8 @@ public class phalexawemo : IPHAlexaWemo
             MCastListen.SetSocketOption(SocketOptionLevel.IP, SocketOptionName.AddMembership, new MulticastOption(ip, IPAddress.Any));
             StateObject ro = new StateObject();
             ro.workSocket=MCastListen;
-            EndPoint tempRemoteEP =(EndPoint)new IPEndPoint(IPAddress.Any,0);
-            MCastListen.BeginReceiveFrom(ro.buffer, 0, 1024, SocketFlags.None, ref tempRemoteEP, new AsyncCallback(ReceiveMCast) ,ro);
+            EndPoint tempRemoteEP = new IPEndPoint(IPAddress.Any,0);
+            MCastListen.BeginReceiveFrom(ro.buffer, 0, StateObject.BufferSize, SocketFlags.None, ref tempRemoteEP, new AsyncCallback(ReceiveMCast) ,ro);
         }
         catch (Exception e)
         {
@@ -495,11 +495,11 @@ public class phalexawemo : IPHAlexaWemo
     {
         string content = string.Empty;
         string matchST = string.Empty;
-        string sOn;
+        string sLowerContent;
         IPAddress from_ip;
         int from_port;
 
-        EndPoint tempRemoteEP =(EndPoint)new IPEndPoint(IPAddress.Any,0);
+        EndPoint tempRemoteEP = new IPEndPoint(IPAddress.Any,0);
         StateObject request = (StateObject)ar.AsyncState;
         Socket sock = request.workSocket;
         try
@@ -524,16 +524,16 @@ public class phalexawemo : IPHAlexaWemo
                             string f = "ph_pitrigger('" + sPHID + "',255,4,0,0,0,'Received UPNP Multicast M-SEARCH request from " + ((IPEndPoint)tempRemoteEP).Address.ToString() + ":" + ((IPEndPoint)tempRemoteEP).Port.ToString() +  "','" + f_fixquotes(content) + "')";
                             ph_formula(ref f, 1003);
                         }
-                        sOn = content.ToLower();
+                        sLowerContent = content.ToLower();
                         for (int i=0 ; i < sSearchTerms.Length ; i++)
                         {
-                            if (sOn.Contains("st: " + sSearchTerms[i].ToLower()))
+                            if (sLowerContent.Contains("st: " + sSearchTerms[i].ToLower()))
                             {
                                 matchST = sSearchTerms[i];
                                 break;
                             }
                         }
-                        if (matchST != string.Empty && sOn.Contains("man: \"ssdp:discover\""))
+                        if (matchST != string.Empty && sLowerContent.Contains("man: \"ssdp:discover\""))
                         {
                             if ( (iDebug & 0x1) > 0 )
                             {
@@ -551,12 +551,12 @@ public class phalexawemo : IPHAlexaWemo
             }
 
             // Restart the listener
-            sock.BeginReceiveFrom(request.buffer, 0, 1024, SocketFlags.None, ref tempRemoteEP, new AsyncCallback(ReceiveMCast) , request);
+            sock.BeginReceiveFrom(request.buffer, 0, StateObject.BufferSize, SocketFlags.None, ref tempRemoteEP, new AsyncCallback(ReceiveMCast) , request);
         }
         catch (Exception e)
         {
             // One failed receive does not end discovery: listen again, unless PHPI_Close closed the socket
-            try { sock.BeginReceiveFrom(request.buffer, 0, 1024, SocketFlags.None, ref tempRemoteEP, new AsyncCallback(ReceiveMCast) , request); }
+            try { sock.BeginReceiveFrom(request.buffer, 0, StateObject.BufferSize, SocketFlags.None, ref tempRemoteEP, new AsyncCallback(ReceiveMCast) , request); }
             catch (Exception) { }
             if ((iDebug & 0x2) == 0) return;
             string f = "ph_pitrigger('" + sPHID + "',256,4,0,0,0,'Error in receiving UPNP Multicast','" + f_fixquotes(e.ToString()) + "')";
@@ -644,7 +644,7 @@ public class phalexawemo : IPHAlexaWemo
             so.workSocket=new_handler;
             so.iSocknum=iSocknum;
 
-            new_handler.BeginReceive(so.buffer, 0, 1024, SocketFlags.None, new AsyncCallback(HTTPRead), so);
+            new_handler.BeginReceive(so.buffer, 0, StateObject.BufferSize, SocketFlags.None, new AsyncCallback(HTTPRead), so);
 
             // Restart the listener socket
             server.Connection.BeginAccept(new AsyncCallback(HTTPAccept), server);
@@ -710,7 +710,7 @@ public class phalexawemo : IPHAlexaWemo
                         }
                         else // keep reading
                         {
-                            handler.BeginReceive(request.buffer, 0, 1024, SocketFlags.None, new AsyncCallback(HTTPRead), request);
+                            handler.BeginReceive(request.buffer, 0, StateObject.BufferSize, SocketFlags.None, new AsyncCallback(HTTPRead), request);
                         }
 
                     }
@@ -722,7 +722,7 @@ public class phalexawemo : IPHAlexaWemo
                 else
                 {
                     // Keep reading
-                    handler.BeginReceive(request.buffer, 0, 1024, SocketFlags.None, new AsyncCallback(HTTPRead), request);
+                    handler.BeginReceive(request.buffer, 0, StateObject.BufferSize, SocketFlags.None, new AsyncCallback(HTTPRead), request);
                 }
             }
             else handler.Close();   // closed by the client before a whole request came
@@ -741,7 +741,7 @@ public class phalexawemo : IPHAlexaWemo
     internal void HTTPSend(Socket handler, int socknum, string data)
     {
         IPEndPoint tempRemoteEP = (IPEndPoint)handler.RemoteEndPoint;
-        string sFormOn = string.Empty;
+        string sFormula = string.Empty;
         string sPiTrigger = string.Empty;
 
         try
@@ -828,10 +828,10 @@ public class phalexawemo : IPHAlexaWemo
                 int istart = data.ToLower().IndexOf("<binarystate>");
                 int iend = data.ToLower().IndexOf("</binarystate>", istart + 13);
 
-                int iStatus = Convert.ToInt32(data.Substring(istart + 13, iend - istart - 13));
+                int iBinaryState = Convert.ToInt32(data.Substring(istart + 13, iend - istart - 13));
 
                 // set the action based on the type for the status as well as setting the PiTrigger and building the XML response
-                if (iStatus == 0)
+                if (iBinaryState == 0)
                 {
                     // Set powerhome action for off
                     // Handle the PiTrigger if requested first
@@ -842,16 +842,16 @@ public class phalexawemo : IPHAlexaWemo
                     switch (iDeviceActionOffTypes[socknum] - (iDeviceActionOffTypes[socknum] & 0x01))
                     {
                         case 0x02:
-                            sFormOn = "ph_devicecontrol('" + sDeviceOffActions[socknum] + "')";
+                            sFormula = "ph_devicecontrol('" + sDeviceOffActions[socknum] + "')";
                             break;
                         case 0x04:
-                            sFormOn = "ph_macro('" + sDeviceOffActions[socknum] + "')";
+                            sFormula = "ph_macro('" + sDeviceOffActions[socknum] + "')";
                             break;
                         case 0x06:
-                            sFormOn = "ph_formulabtn('" + sDeviceOffActions[socknum] + "')";
+                            sFormula = "ph_formulabtn('" + sDeviceOffActions[socknum] + "')";
                             break;
                         case 0x08:
-                            sFormOn = "ph_zero(ph_formula('" + f_fixquotes(sDeviceOffActions[socknum]) + "'))";
+                            sFormula = "ph_zero(ph_formula('" + f_fixquotes(sDeviceOffActions[socknum]) + "'))";
                             break;
                     }
                 }
@@ -866,25 +866,25 @@ public class phalexawemo : IPHAlexaWemo
                     switch (iDeviceActionOnTypes[socknum] - (iDeviceActionOnTypes[socknum] & 0x01))
                     {
                         case 0x02:
-                            sFormOn= "ph_devicecontrol('" + sDeviceOnActions[socknum] + "')";
+                            sFormula= "ph_devicecontrol('" + sDeviceOnActions[socknum] + "')";
                             break;
                         case 0x04:
-                            sFormOn = "ph_macro('" + sDeviceOnActions[socknum] + "')";
+                            sFormula = "ph_macro('" + sDeviceOnActions[socknum] + "')";
                             break;
                         case 0x06:
-                            sFormOn = "ph_formulabtn('" + sDeviceOnActions[socknum] + "')";
+                            sFormula = "ph_formulabtn('" + sDeviceOnActions[socknum] + "')";
                             break;
                         case 0x08:
-                            sFormOn = "ph_zero(ph_formula('" + f_fixquotes(sDeviceOnActions[socknum]) + "'))";
+                            sFormula = "ph_zero(ph_formula('" + f_fixquotes(sDeviceOnActions[socknum]) + "'))";
                             break;
                     }
                 }
-                string sBoth = sFormOn + ((sFormOn != string.Empty && sPiTrigger != string.Empty) ? " + " : "") + sPiTrigger;
+                string sBoth = sFormula + ((sFormula != string.Empty && sPiTrigger != string.Empty) ? " + " : "") + sPiTrigger;
                 // Execute the PowerHome formula / Macro / Function Button / PiTrigger
                 if (sBoth != string.Empty) ph_formula (ref sBoth, 1001);
 
                 // Build XML Response
-                string xml = BuildGetBinaryStateXMLReturn(socknum, iStatus == 0 ? 0 : 1, 0);
+                string xml = BuildGetBinaryStateXMLReturn(socknum, iBinaryState == 0 ? 0 : 1, 0);
                 byData = Encoding.ASCII.GetBytes( 
                     "HTTP/1.1 200 OK\r\n" +
                     "CONTENT-LENGTH: " + xml.Length.ToString() + "\r\n" +
@@ -910,7 +910,7 @@ public class phalexawemo : IPHAlexaWemo
             {
                 byte[] byData;
                 string sCheckStatus = string.Empty;
-                int iStatus = 0;
+                int iBinaryState = 0;
                 if ( (iDeviceActionStatusTypes[socknum] & 0x01) > 0)
                 {
                     sPiTrigger = "ph_zero(ph_pitrigger('" + sPHID + "'," + (socknum + 1).ToString() + ",3," + (socknum + 1) + ",3,0,'" + f_fixquotes(sDeviceNames[socknum]) + "','" + f_fixquotes(data) + "'))";
@@ -975,29 +975,29 @@ public class phalexawemo : IPHAlexaWemo
 
                             if (0 <= mode && mode <= 7)
                             {
-                                sFormOn = "integer(ph_getdevicestat(" + mode + ",'" + devaddr + "',1,0))";
+                                sFormula = "integer(ph_getdevicestat(" + mode + ",'" + devaddr + "',1,0))";
                             }
 
                         }
                         break;
                     case 0x04:
-                        sFormOn = "integer(ph_macroparmret('" + sDeviceStatusActions[socknum] + "',0,0,0,0,0))";
+                        sFormula = "integer(ph_macroparmret('" + sDeviceStatusActions[socknum] + "',0,0,0,0,0))";
                         break;
                     case 0x06:
-                        sFormOn = "ph_formulabtn_n('" + sDeviceStatusActions[socknum] + "')";
+                        sFormula = "ph_formulabtn_n('" + sDeviceStatusActions[socknum] + "')";
                         break;
                     case 0x08:
-                        sFormOn = "integer(ph_formula('" + f_fixquotes(sDeviceStatusActions[socknum]) + "'))";
+                        sFormula = "integer(ph_formula('" + f_fixquotes(sDeviceStatusActions[socknum]) + "'))";
                         break;
                 }
-                string sBoth = sFormOn + ((sFormOn != string.Empty && sPiTrigger != string.Empty) ? " + " : "") + sPiTrigger;
+                string sBoth = sFormula + ((sFormula != string.Empty && sPiTrigger != string.Empty) ? " + " : "") + sPiTrigger;
                 // Execute the PowerHome formula / Macro / Function Button / PiTrigger to obtain the status values returned
-                if (sBoth != string.Empty) iStatus = System.Convert.ToInt32((ph_formula (ref sBoth, 1001)));
-                if (sFormOn == string.Empty) iStatus = iDeviceStatusVal[socknum];
-                if (iStatus != 0) iStatus = 1;
+                if (sBoth != string.Empty) iBinaryState = System.Convert.ToInt32(ph_formula (ref sBoth, 1001));
+                if (sFormula == string.Empty) iBinaryState = iDeviceStatusVal[socknum];
+                if (iBinaryState != 0) iBinaryState = 1;
 
                 // Build XML Response
-                string xml = BuildGetBinaryStateXMLReturn(socknum, iStatus, 1);
+                string xml = BuildGetBinaryStateXMLReturn(socknum, iBinaryState, 1);
                 byData = Encoding.ASCII.GetBytes( 
                     "HTTP/1.1 200 OK\r\n" +
                     "CONTENT-LENGTH: " + xml.Length.ToString() + "\r\n" +
