@@ -80,7 +80,7 @@ namespace PH_MqttPi
             {
                 // Connecting a UDP socket sends no packet; it only makes the OS pick the outgoing
                 // interface, so LocalEndPoint gives the address that is routed outward.
-                using (Socket socket = new Socket(AddressFamily.InterNetwork, SocketType.Dgram, 0))
+                using (Socket socket = new Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.IP))
                 {
                     socket.Connect(Environment.GetEnvironmentVariable("PH_PROBE_IP") ?? "8.8.8.8", 65530);
                     IPEndPoint endPoint = socket.LocalEndPoint as IPEndPoint;
@@ -271,7 +271,7 @@ namespace PH_MqttPi
             string sEntry = string.Empty;
             string sTopic;
             string sAction;
-            int Q;
+            int iQOS;
             int i;
             int iActionType;
             int iMatchStart = 0;
@@ -329,7 +329,7 @@ namespace PH_MqttPi
                 sWillTopic = (string.IsNullOrWhiteSpace(sEntry) ? string.Empty : (sEntry.Substring(0, 1) == "$") ? sEntry.Substring(1) : sPubPrefix + sEntry);
                 // A will topic holding + or # is blanked out, and a blank will topic turns the
                 // whole will off when connecting.
-                sWillTopic = (string.IsNullOrWhiteSpace((sWillTopic)) || RegExSnap(@"^([\$]?[^#\+]+)$", "true", sWillTopic, 1, 1, 0, ref iMatchStart, ref iMatchLength) != "true" ? string.Empty : sWillTopic);
+                sWillTopic = (string.IsNullOrWhiteSpace(sWillTopic) || RegExSnap(@"^([\$]?[^#\+]+)$", "true", sWillTopic, 1, 1, 0, ref iMatchStart, ref iMatchLength) != "true" ? string.Empty : sWillTopic);
 
 
                 sEntry = ((PHConstants.GetPrivateProfileString("setup", "willqos", sDefault, sTemp, MAX_BUFFER, sINIPath)) == 0) ? string.Empty : sTemp.ToString();
@@ -380,8 +380,8 @@ namespace PH_MqttPi
 
                     //QOS
                     sEntry = ((PHConstants.GetPrivateProfileString("subscribe_" + (i + 1).ToString(), "QOS", sDefault, sTemp, MAX_BUFFER, sINIPath)) == 0) ? string.Empty : sTemp.ToString();
-                    Q = (string.IsNullOrWhiteSpace(sEntry) ? 0 : Convert.ToInt32(sEntry));
-                    Q = (Q < 0 || Q > 2 ? 0 : Q);
+                    iQOS = (string.IsNullOrWhiteSpace(sEntry) ? 0 : Convert.ToInt32(sEntry));
+                    iQOS = (iQOS < 0 || iQOS > 2 ? 0 : iQOS);
 
                     //Action Type
                     sEntry = ((PHConstants.GetPrivateProfileString("subscribe_" + (i + 1).ToString(), "actiontype", sDefault, sTemp, MAX_BUFFER, sINIPath)) == 0) ? string.Empty : sTemp.ToString();
@@ -410,7 +410,7 @@ namespace PH_MqttPi
 
                     //Add to topics lists
                     lsTopics.Add(sTopic);
-                    liQOSs.Add(Convert.ToByte(Q));
+                    liQOSs.Add(Convert.ToByte(iQOS));
                     liActionTypes.Add(iActionType);
                     lsActions.Add(sAction);
 
@@ -829,19 +829,19 @@ namespace PH_MqttPi
                             return "*ERROR - sdata1 must have a value of either \"set\" or \"get\"";
 
                         case 4:
-                            return (mqclient.Settings.AttemptsOnRetry).ToString();
+                            return mqclient.Settings.AttemptsOnRetry.ToString();
                         case 5:
-                            return (mqclient.Settings.DelayOnRetry).ToString();
+                            return mqclient.Settings.DelayOnRetry.ToString();
                         case 6:
-                            return (mqclient.Settings.InflightQueueSize).ToString();
+                            return mqclient.Settings.InflightQueueSize.ToString();
                         case 7:
-                            return (mqclient.Settings.Port).ToString();
+                            return mqclient.Settings.Port.ToString();
                         case 8:
-                            return (mqclient.Settings.SslPort).ToString();
+                            return mqclient.Settings.SslPort.ToString();
                         case 9:
-                            return (mqclient.Settings.TimeoutOnConnection).ToString();
+                            return mqclient.Settings.TimeoutOnConnection.ToString();
                         case 10:
-                            return (mqclient.Settings.TimeoutOnReceiving).ToString();
+                            return mqclient.Settings.TimeoutOnReceiving.ToString();
                         case 11:
                             return mqclient.WillFlag.ToString();
                         case 12:
@@ -921,7 +921,7 @@ namespace PH_MqttPi
             int lRetData;
 
             cds.dwData = lType;
-            cds.cbData = (sFormula.Length);
+            cds.cbData = sFormula.Length;
             cds.lpData = sFormula;
 
             // Message 74 with this plugin's index is how formulas are handed to PowerHome; 1003 is
