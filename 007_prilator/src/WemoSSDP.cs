@@ -107,8 +107,8 @@ namespace prilator
             "MAN: \"ssdp:discover\"\r\n" +
             "HOST: 239.255.255.250:1900\r\n\r\n";
 
-            IPEndPoint iep1 = new IPEndPoint(IPAddress.Any, 0);
-            IPEndPoint iep2 = new IPEndPoint(IPAddress.Parse("239.255.255.250"), 1900);
+            IPEndPoint localEP = new IPEndPoint(IPAddress.Any, 0);
+            IPEndPoint multicastEP = new IPEndPoint(IPAddress.Parse("239.255.255.250"), 1900);
             StringBuilder sreceived = new StringBuilder();
             byte[] receivedone = new byte[64000];
             int ilength = 0; 
@@ -120,12 +120,12 @@ namespace prilator
                 s.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, true);
                 // Binding to port 0 lets the system pick a free local port. Replies come back to this
                 // port as unicast.
-                s.Bind(iep1);
-                s.SetSocketOption(SocketOptionLevel.IP, SocketOptionName.AddMembership, new MulticastOption(iep2.Address, IPAddress.Any));
+                s.Bind(localEP);
+                s.SetSocketOption(SocketOptionLevel.IP, SocketOptionName.AddMembership, new MulticastOption(multicastEP.Address, IPAddress.Any));
                 s.SetSocketOption(SocketOptionLevel.IP, SocketOptionName.MulticastTimeToLive, 10);
                 s.SetSocketOption(SocketOptionLevel.IP, SocketOptionName.MulticastLoopback, true);
 
-                s.SendTo(Encoding.UTF8.GetBytes(toSend), SocketFlags.None, iep2);
+                s.SendTo(Encoding.UTF8.GetBytes(toSend), SocketFlags.None, multicastEP);
                 itime = System.DateTime.UtcNow.Ticks;
                 // Collects replies for 30,000,000 ticks (3 s), which matches the MX: 3 response window
                 // in the request. This loop polls without sleeping, so it keeps a core busy for that
@@ -146,7 +146,6 @@ namespace prilator
             {
                 s.Close();
             }
-            s = null;
 
             ProcessSSDPdata(sreceived.ToString());
         }
