@@ -11,16 +11,7 @@ namespace PH_AlexaWemo.Tests
 {
     public class PHAlexaWemoTests
     {
-        static int FreePort()
-        {
-            TcpListener l = new TcpListener(IPAddress.Loopback, 0);
-            l.Start();
-            int port = ((IPEndPoint)l.LocalEndpoint).Port;
-            l.Stop();
-            return port;
-        }
-
-        static readonly int Start = FreePort(), Port1 = FreePort(), Port2 = Start + 1, Port3 = Start + 2;
+        static readonly int Start = PowerHomeRun.FreePort(), Port1 = PowerHomeRun.FreePort(), Port2 = Start + 1, Port3 = Start + 2;
 
         // Three devices: a socket (on 2, off 3 = 2 + pitrigger, status X10 device), a dimmer on
         // startingport + 1 (on 4, off 8) and a socket on startingport + 2 (on 7 = 6 + pitrigger).

@@ -2,6 +2,8 @@ using System;
 using System.Collections.Generic;
 using System.Diagnostics;
 using System.IO;
+using System.Net;
+using System.Net.Sockets;
 using System.Threading;
 using Xunit;
 
@@ -36,6 +38,16 @@ namespace PowerHome.Tests
             process.OutputDataReceived += (s, e) => { lock (lines) lines.Add(e.Data); };
             process.BeginOutputReadLine();
             WaitFor("PHPI_Enable: ");
+        }
+
+        // A loopback port that is free now, for a listener of the test's own.
+        public static int FreePort()
+        {
+            TcpListener l = new TcpListener(IPAddress.Loopback, 0);
+            l.Start();
+            int port = ((IPEndPoint)l.LocalEndpoint).Port;
+            l.Stop();
+            return port;
         }
 
         public string Output { get { lock (lines) return string.Join("\n", lines) + "\n"; } }

@@ -2,7 +2,6 @@ using System;
 using System.Collections.Concurrent;
 using System.Diagnostics;
 using System.IO;
-using System.Net;
 using System.Net.Sockets;
 using System.Text;
 using System.Threading;
@@ -29,10 +28,7 @@ namespace PH_MqttPi.Tests
         public Broker()
         {
             Directory.CreateDirectory(Dir);
-            TcpListener probe = new TcpListener(IPAddress.Loopback, 0);
-            probe.Start();
-            Port = ((IPEndPoint)probe.LocalEndpoint).Port;
-            probe.Stop();
+            Port = PowerHomeRun.FreePort();
             Process.Start("mosquitto_passwd", "-b -c " + Dir + "/passwd user secret").WaitForExit();
             File.WriteAllText(Dir + "/m.conf", "listener " + Port + " 127.0.0.1\nallow_anonymous false\npassword_file " + Dir + "/passwd\n");
             process = Process.Start(new ProcessStartInfo("mosquitto", "-v -c " + Dir + "/m.conf") { UseShellExecute = false, RedirectStandardError = true });
