@@ -225,18 +225,19 @@ namespace uPLibrary.Networking.M2Mqtt
             WriteString(body, topic);
             if (qosLevel > 0) WriteId(body, id);
             body.Write(message, 0, message.Length);
+            byte[] packetBody = body.ToArray();
             byte header = (byte)(PUBLISH | (qosLevel << 1) | (retain ? 1 : 0));
             if (qosLevel > 0)
             {
                 lock (inflight)
                 {
                     if (inflight.Count >= Settings.InflightQueueSize) throw new InvalidOperationException("Too many messages wait for the broker");
-                    inflight[id] = new Inflight { Header = header, Body = body.ToArray(), SentAt = DateTime.UtcNow };
+                    inflight[id] = new Inflight { Header = header, Body = packetBody, SentAt = DateTime.UtcNow };
                 }
             }
             try
             {
-                Send(header, body.ToArray());
+                Send(header, packetBody);
             }
             catch (Exception)
             {
